@@ -1,3 +1,4 @@
+using System;
 using System.Runtime.InteropServices;
 using GameLib.Mathematics;
 
@@ -8,6 +9,41 @@ namespace GameLib {
 
 		[DllImport( "winmm.dll" )]
 		static extern uint joyReleaseCapture( uint uJoyID );
+
+		[DllImport( "winmm.dll" )]
+		static extern unsafe uint joyGetDevCapsW( UIntPtr uJoyID, tagJOYCAPSW* pjc, uint cbjc );
+
+		[DllImport( "winmm.dll" )]
+		static extern unsafe uint joyGetPosEx( uint uJoyID, joyinfoex_tag* pji );
+
+		const uint JOY_RETURNALL = 0xFF;
+
+		/// <summary>Opens joystick joyID (0 is the first). Throws ExternalException carrying
+		/// the winmm error code when the joystick is not there.</summary>
+		public unsafe JoystickDevice( int joyID ) {
+			tagJOYCAPSW raw;
+			uint result = joyGetDevCapsW( new UIntPtr( (uint)joyID ), &raw, (uint)sizeof( tagJOYCAPSW ) );
+			if( result != 0 ) {
+				throw new ExternalException( "joyGetDevCaps failed for joystick " + joyID + ".", (int)result );
+			}
+			caps = new JoyCaps( joyID, &raw );
+		}
+
+		/// <summary>Capabilities of the joystick.</summary>
+		public JoyCaps Caps { get { return caps; } }
+
+		/// <summary>Reads the current position and buttons. Throws ExternalException carrying
+		/// the winmm error code on failure.</summary>
+		public unsafe JoyInfo GetPos() {
+			joyinfoex_tag info = new joyinfoex_tag();
+			info.dwSize = (uint)sizeof( joyinfoex_tag );
+			info.dwFlags = JOY_RETURNALL;
+			uint result = joyGetPosEx( (uint)caps.JoyID, &info );
+			if( result != 0 ) {
+				throw new ExternalException( "joyGetPosEx failed for joystick " + caps.JoyID + ".", (int)result );
+			}
+			return new JoyInfo( &info );
+		}
 
 		// ------------------------------------------------------------
 
