@@ -53,12 +53,12 @@ Public Class ActionInputBox
 	End Sub
 #End Region
 
-	Private myPrevState As Integer
+	Private myPrevState As Integer = -1
 
 	Private Sub ProcessInput()
 		Dim state As Integer = Johan_Sebastian_Bach.Global.GetInputState()
-		' Bits set now but not last tick count as presses. myPrevState starts at 0, so a key
-		' already held when the box opens counts on the first tick.
+		' Bits set now but not last tick count as presses. myPrevState starts at -1, so a key
+		' already held when the box opens must be released before it counts.
 		Dim pressed As Integer = (myPrevState Xor state) And state
 		myPrevState = state
 
@@ -121,6 +121,23 @@ Public Class ActionInputBox
 		myCurrentIndex = 0
 		' Text starts as the first character of the set, so charSet must not be empty.
 		myCurrentText = New StringBuilder(myCharSet(0))
+	End Sub
+
+	''' <summary>
+	''' Placed at location; a non-empty defaultText is the starting text.
+	''' </summary>
+	Sub New( _
+	 ByVal unreg As UnregisterActionCallback, _
+	 ByVal location As Point, _
+	 ByVal defaultText As String, _
+	 ByVal caption As String, _
+	 ByVal maxChars As Integer, _
+	 ByVal charSet() As Char)
+		Me.New(unreg, maxChars, caption, charSet)
+		Offset(location)
+		If defaultText <> String.Empty Then
+			myCurrentText = New StringBuilder(defaultText)
+		End If
 	End Sub
 #End Region
 

@@ -86,6 +86,15 @@ Public Structure Cuboid
         Me.Y = y
         Me.Z = z
     End Sub
+    ''' <summary>
+    ''' One tile: 32 by 32 pixels and one height step of 5.
+    ''' </summary>
+    Public Sub New(ByVal x As Integer, ByVal y As Integer, ByVal z As Integer)
+        Me.New(New Vector(x, 32), New Vector(y, 32), New Vector(z, 5))
+    End Sub
+    Public Sub New(ByVal geo As GeometryData)
+        Me.New(geo.X, geo.Y, geo.Z)
+    End Sub
 
     ' utility for collision detection
     Public Function IntersectsWith(ByVal cube As Cuboid) As Boolean
@@ -402,6 +411,14 @@ Public Class GlobalActor
     Public Event AreaChanged As EventHandler Implements IGlobalActor.AreaChanged
 
     ''' <summary>
+    ''' The geometry's reference and the events' sender are outer, the object this actor works for.
+    ''' </summary>
+    Public Sub New(ByVal tagName As String, ByVal outer As IGlobalActor)
+        MyBase.New(tagName, Nothing, New Cuboid(0, 0, 0), outer)
+        myOuter = outer
+    End Sub
+
+    ''' <summary>
     ''' Set the bounds.
     ''' </summary>
     Public Overrides Sub SetLocation(ByVal loc As Cuboid)
@@ -514,6 +531,9 @@ Public NotInheritable Class Vehicle
     Public Function GetGeometry() As GeometryData Implements IActor.GetGeometry
         Return myActor.GetGeometry()
     End Function
+    Public Sub SetLocation(ByVal loc As Cuboid) Implements IActor.SetLocation
+        myActor.SetLocation(loc)
+    End Sub
 
     ''' <summary>
     ''' Current bounds.

@@ -716,6 +716,22 @@ Partial Public MustInherit Class AppActionEngine
       Return CType(String.Empty, ScriptValue)
   End Function
 
+   ''' <summary>
+   ''' Params: texture tag, destination x, y, width, height, source x, y, width, height, mask ARGB
+   ''' (its alpha is the final opacity) and fade-in time in ms. The result is the handle HideImage
+   ''' takes.
+   ''' </summary>
+   Private Function cmdShowImage([params] As ScriptValue()) As ScriptValue
+      Dim ii As ImageInfo = New ImageInfo()
+      ii.Texture = ElementArray(Of TextureInfo).Global([params](0).AsString())
+      ii.DestBounds = ParseRectangle([params], 1)
+      ii.SrcBounds = ParseRectangle([params], 5)
+      ii.Mask = Color.FromArgb([params](9).AsInt32)
+
+      myImages.Add(New ActionImage(AddressOf RemoveImage, ii, TimeSpan.FromMilliseconds([params](10).AsInt32)))
+      Return CType(myImages(myImages.Count - 1).GetHashCode(), ScriptValue)
+   End Function
+
    Private Function cmdHideImage([params] As ScriptValue()) As ScriptValue
    Dim id As Integer = [params](0).AsInt32
 

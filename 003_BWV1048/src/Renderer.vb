@@ -176,11 +176,11 @@ Public NotInheritable Class Renderer
         ' as http(s) schemes.
         Return New Bitmap(System.Net.WebRequest.Create(New Uri(filePath)).GetResponse.GetResponseStream)
     End Function
-    Public Sub Load(ByVal obj As TextureInfo) Implements IGraphicsDevice.Load
+    Public Sub Load(ByVal obj As TextureInfo)
         ThrowIfDisposed()
         obj.Texture = Me.device.CreateTexture(GetBitmap(obj.FilePath), SystemInfo.Global.Transparent)
     End Sub
-    Public Sub Unload(ByVal obj As TextureInfo) Implements IGraphicsDevice.Unload
+    Public Sub Unload(ByVal obj As TextureInfo)
         ThrowIfDisposed()
         ' Calling this again on the same object does nothing.
         If Not obj.RawTexture Is Nothing Then
@@ -259,7 +259,7 @@ Public NotInheritable Class Renderer
         End If
     End Sub
 #End Region
-    Public Sub SetTexture(ByVal tex As TextureInfo) Implements IGraphicsDevice.SetTexture
+    Public Sub SetTexture(ByVal tex As TextureInfo)
         ThrowIfDisposed()
         Me.device.PrepareSource(tex.Texture)
     End Sub
