@@ -18,6 +18,18 @@ Public Class BattleEngineStarter
         Return String.Empty
     End Function
 
+    ''' <summary>
+    ''' Loads the battle script on first use and runs it as a thread action of the calling engine,
+    ''' so the calling script receives the battle script's Main result.
+    ''' </summary>
+    Private Function cmdBattle(ByVal params() As ScriptValue) As ScriptValue
+        If Not ActionInBattle.BattleEngine.HasScript Then
+            ActionInBattle.BattleEngine.SetScript(ParseModule(CombinePath("Battle", "Battle")))
+        End If
+        myTarget.RegisterThreadAction(New ActionInBattle.BattleEngine(AddressOf myTarget.UnregisterThreadAction, myTarget, params))
+        Return String.Empty
+    End Function
+
     Private Function GetCommandMap() As System.Collections.Generic.IDictionary(Of String, CommandImpl) Implements GameEngine.IHasCommand.GetCommandMap
         Dim result As New Dictionary(Of String, CommandImpl)
         result.Add("Battle", AddressOf cmdBattle)
@@ -43,6 +55,16 @@ Public Class BattleEngine
     Public Shared Function HasScript() As Boolean
         Return Not myScriptInfo Is Nothing
     End Function
+
+    Public Sub New(ByVal unreg As UnregisterActionCallback, ByVal parent As ScriptEngine, ByVal ParamArray args As ScriptValue())
+        ' SetScript must run before this constructor, since the shared script is read at
+        ' construction.
+        MyBase.New(unreg, parent, myScriptInfo, args)
+        myEnemyIds = New List(Of Integer)
+        myEnemyRenderingInfo = New Dictionary(Of Integer, RenderingInfo)
+        ' Four log lines across the top of the screen.
+        battleInfo = New ActionLogInfoWindow(New Rectangle(16, 16, SystemInfo.Global.ScreenSize.Width - 32, 80), 4)
+    End Sub
 
     Private myEnemyIds As List(Of Integer)
     Private myEnemyRenderingInfo As Dictionary(Of Integer, RenderingInfo)
@@ -301,6 +323,45 @@ Public Class BattleEngine
         Return String.Empty
     End Function
     Private battleInfo As ActionLogInfoWindow
+
+    ''' <summary>
+    ''' Holds the script thread while the windows are offset by the given size, flipping the
+    ''' direction every 50 ms, then puts them back.
+    ''' </summary>
+    Private Class ActionShake
+        Inherits Action
+        Private myEngine As BattleEngine
+        Private mySize As Size
+        Private myDuration As TimeSpan
+        Private myElapsed As TimeSpan = TimeSpan.Zero
+        Public Sub New(ByVal unreg As UnregisterActionCallback, ByVal engine As BattleEngine, ByVal s As Size, ByVal t As TimeSpan)
+            MyBase.New(unreg)
+            myEngine = engine
+            mySize = s
+            myDuration = t
+        End Sub
+        Public Overrides Sub Tick(ByVal delta As System.TimeSpan)
+            myElapsed += delta
+            If myElapsed < myDuration Then
+                If (CLng(myElapsed.TotalMilliseconds) \ 50) Mod 2 = 0 Then
+                    myEngine.myShake = mySize
+                Else
+                    myEngine.myShake = New Size(-mySize.Width, -mySize.Height)
+                End If
+            Else
+                myEngine.myShake = Size.Empty
+                EndOfAction()
+            End If
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Shake(x, y, milliseconds)
+    ''' </summary>
+    Private Function cmdShake(ByVal params() As ScriptValue) As ScriptValue
+        RegisterThreadAction(New ActionShake(AddressOf UnregisterThreadAction, Me, New Size(params(0).AsInt32, params(1).AsInt32), TimeSpan.FromMilliseconds(params(2).AsInt32)))
+        Return String.Empty
+    End Function
 
     Protected Overrides Function GetCommandMap() As System.Collections.Generic.IDictionary(Of String, CommandImpl)
         ' Starts from a copy of the base commands. Add throws if a name below is already taken.
