@@ -12,7 +12,8 @@ Public Class ActionWithFading
 	Private myFadeOutEnd As TimeSpan
 
 	Private myPower As Double
-	Private myRaising As Boolean
+	' True until the tick that first gives full power, so a fade-in always ends at 1.
+	Private myRaising As Boolean = True
 #End Region
 
 #Region "フェイド状態"

@@ -147,13 +147,13 @@ Partial Public MustInherit Class AppActionEngine
             myDuration += delta
             myAlpha = Math.Min(CInt(Math.Round((myDuration.Ticks * myMaxAlpha) / fadeInTime.Ticks)), myMaxAlpha)
 
-            If (myAlpha = 255) Then
+            If (myAlpha = myMaxAlpha) Then
                phase = 1
                myDuration = TimeSpan.Zero
             End If
          ElseIf (phase = 2) Then
             myDuration += delta
-            myAlpha = 255 - Math.Min(CInt(Math.Round((myDuration.Ticks * myMaxAlpha) / fadeOutTime.Ticks)), myMaxAlpha)
+            myAlpha = myMaxAlpha - Math.Min(CInt(Math.Round((myDuration.Ticks * myMaxAlpha) / fadeOutTime.Ticks)), myMaxAlpha)
 
             If (myAlpha = 0) Then
                EndOfAction()
