@@ -22,6 +22,23 @@ Partial Public Class AreaEngine
         Private startIndex, shift, dummies As Integer
         Private myDuration As TimeSpan
 
+        ''' <summary>
+        ''' The surface holds dummies lines, two more than fit on the screen, and the text is
+        ''' padded with dummies blank lines on both sides, so it scrolls in from the bottom and
+        ''' out at the top.
+        ''' </summary>
+        Public Sub New(ByVal unreg As UnregisterActionCallback, ByVal timePerLine As TimeSpan, ByVal text() As String)
+            MyBase.New(unreg, New Rectangle(0, 0, SystemInfo.Global.ScreenSize.Width, _
+                (SystemInfo.Global.ScreenSize.Height \ GetLineHeight(NormalFontSize) + 2) * GetLineHeight(NormalFontSize)))
+            myTimePerLine = timePerLine
+            dummies = Bounds.Height \ LineHeight
+            Dim padded As New List(Of String)(text.Length + dummies * 2)
+            padded.AddRange(Enumerable.Repeat(String.Empty, dummies))
+            padded.AddRange(text)
+            padded.AddRange(Enumerable.Repeat(String.Empty, dummies))
+            lines = padded.ToArray()
+        End Sub
+
         Protected Overrides Sub RenderTex(ByVal r As Renderer)
             ' Draws a 480-pixel strip of the text texture starting shift pixels down, so the
             ' text scrolls smoothly between lines.
@@ -80,6 +97,24 @@ Partial Public Class AreaEngine
             myFinish = t
         End Sub
 
+        ''' <summary>
+        ''' Moves the share of the way that the elapsed time is of t; the last tick puts the actor
+        ''' exactly on the target and ends the action.
+        ''' </summary>
+        Public Overrides Sub Tick(ByVal delta As TimeSpan)
+            myDuration += delta
+            Dim loc As Cuboid = myBaseLoc
+            If myDuration < myFinish Then
+                Dim rate As Double = myDuration.TotalMilliseconds / myFinish.TotalMilliseconds
+                loc.Offset(CInt(Fix(myMoveX * rate)), CInt(Fix(myMoveY * rate)), CInt(Fix(myMoveZ * rate)))
+                myActor.SetLocation(loc)
+            Else
+                loc.Offset(myMoveX, myMoveY, myMoveZ)
+                myActor.SetLocation(loc)
+                EndOfAction()
+            End If
+        End Sub
+
     End Class
 
     Private Class Zone
@@ -119,6 +154,7 @@ Partial Public Class AreaEngine
     '================================================================================
     Private Class ActionStepping
         Inherits GameEngine.Action
+        Implements IActionResultSender
 
         Private myEng As AreaEngine
         Private myActor As IActor
@@ -126,6 +162,50 @@ Partial Public Class AreaEngine
         Private myShiftTarget As Size
         Private myThereZ As Integer
         Private innerCounter As TimeSpan
+
+        Public Sub New(ByVal unreg As UnregisterActionCallback, ByVal eng As AreaEngine, ByVal theActor As IActor, _
+                       ByVal shiftTarget As Size, ByVal thereZ As Integer)
+            MyBase.New(unreg)
+            myEng = eng
+            myActor = theActor
+            myStartLocation = theActor.Bounds.Location
+            myShiftTarget = shiftTarget
+            myThereZ = thereZ
+        End Sub
+
+        ''' <summary>
+        ''' WalkingSpeed is in tiles per second: at 6 the step takes a sixth of a second. The
+        ''' frames run once through FrameCount during the step, and the last tick sets frame 0 and
+        ''' the new height with the actor exactly on the tile, so the Move event fires there.
+        ''' </summary>
+        Public Overrides Sub Tick(ByVal delta As TimeSpan)
+            innerCounter += delta
+            Dim rate As Double = Math.Min(innerCounter.TotalSeconds * myActor.WalkingSpeed, 1.0)
+            Dim z As Integer = myActor.Bounds.Z.Source
+            If rate >= 1.0 Then
+                z = myThereZ
+            End If
+            If myActor.FrameCount > 0 Then
+                myActor.Frame = CInt(Fix(rate * myActor.FrameCount)) Mod myActor.FrameCount
+            End If
+            Dim loc As New Cuboid(myStartLocation.X + CInt(Fix(myShiftTarget.Width * rate)), _
+                                  myStartLocation.Y + CInt(Fix(myShiftTarget.Height * rate)), z)
+            myActor.SetLocation(loc)
+            ' A ridden vehicle carries the party, so RideOff puts the heroes where it stopped.
+            If myActor Is myEng.myPrimaryActor AndAlso myActor IsNot myEng.theHero Then
+                myEng.theHero.SetLocation(loc)
+            End If
+            If rate >= 1.0 Then
+                EndOfAction()
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Walk's value once the step is done.
+        ''' </summary>
+        Public Function GetResult() As ScriptValue Implements IActionResultSender.GetResult
+            Return True
+        End Function
     End Class
     '================================================================================
 

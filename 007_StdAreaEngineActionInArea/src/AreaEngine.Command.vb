@@ -155,6 +155,56 @@ Partial Public Class AreaEngine
         End If
     End Function
 
+    ''' <summary>
+    ''' Params: time per line in ms, then the lines. The script waits until the text has
+    ''' scrolled out of the screen.
+    ''' </summary>
+    Private Function cmdTerop(ByVal params As ScriptValue()) As ScriptValue
+        RegisterThreadAction(New ActionTerop(AddressOf UnregisterThreadAction, TimeSpan.FromMilliseconds(params(0).AsInt32()), _
+                                             CollectionUtil.ToStringArray(CollectionUtil.ToArray(Of ScriptValue)(params, 1))))
+        Return String.Empty
+    End Function
+
+    ''' <summary>
+    ''' Params: actor tag (empty for the primary actor) and direction. The actor turns that way
+    ''' and, unless CheckCollision blocks it in its own area (a global actor's Area, otherwise
+    ''' the calling process's), steps one tile while the script waits. The value is True after
+    ''' the step and False at once when blocked.
+    ''' </summary>
+    Private Function cmdWalk(ByVal params As ScriptValue()) As ScriptValue
+        Dim theActor As IActor = GetActor(params(0).AsString())
+        Dim vec As Direction = CType(params(1).AsInt32(), Direction)
+        Dim theArea As Area = ActorInCurrentProcess.Area
+        If TypeOf theActor Is IGlobalActor Then
+            theArea = DirectCast(theActor, IGlobalActor).Area
+        End If
+        Dim thereActor As IActor = Nothing
+        Dim thereZ As Integer = 0
+        theActor.Direction = vec
+        If Not CheckCollision(theArea, theActor, vec, thereActor, thereZ) Then
+            Dim shift As Size
+            Select Case vec
+                Case Direction.Down : shift.Height = 32
+                Case Direction.Up : shift.Height = -32
+                Case Direction.Right : shift.Width = 32
+                Case Direction.Left : shift.Width = -32
+            End Select
+            RegisterThreadAction(New ActionStepping(AddressOf UnregisterThreadAction, Me, theActor, shift, thereZ))
+        End If
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Params: actor tag (empty for the primary actor), tiles X and Y, height, and time in ms.
+    ''' The actor glides that far without collision checks while the script waits.
+    ''' </summary>
+    Private Function cmdTranslate(ByVal params As ScriptValue()) As ScriptValue
+        RegisterThreadAction(New ActionTranslate(AddressOf UnregisterThreadAction, GetActor(params(0).AsString()), _
+                                                 params(1).AsInt32() * 32, params(2).AsInt32() * 32, params(3).AsInt32(), _
+                                                 TimeSpan.FromMilliseconds(params(4).AsInt32())))
+        Return String.Empty
+    End Function
+
     Private Function cmdRideOn(ByVal params As ScriptValue()) As ScriptValue
         ' From here on, the vehicle drives the camera, loading, Move events and zone events.
         myPrimaryActor = ElementArray(Of Vehicle).Global(params(0).AsString())

@@ -581,17 +581,17 @@ Partial Public Class AreaEngine
     End Function
 
     ''' <summary>
-    ''' Shifts the pieces one tile in the given direction: N adds 32 to Y and S subtracts it.
+    ''' Shifts the pieces one tile in the given direction: Down adds 32 to Y and Up subtracts it.
     ''' Any other direction gives no shift.
     ''' </summary>
     Private Shared Function GetActorGeometry(ByVal theActor As IActor, ByVal vec As Direction, _
                                              ByRef moverFloor As Integer, ByRef moverCeiling As Integer) As IList(Of GeometryData)
         Dim moved As Size
         Select Case vec
-            Case Direction.N : moved.Height = 32
-            Case Direction.S : moved.Height = -32
-            Case Direction.E : moved.Width = 32
-            Case Direction.W : moved.Width = -32
+            Case Direction.Down : moved.Height = 32
+            Case Direction.Up : moved.Height = -32
+            Case Direction.Right : moved.Width = 32
+            Case Direction.Left : moved.Width = -32
         End Select
 
         Return GetActorGeometry(theActor, moved, moverFloor, moverCeiling)
@@ -605,10 +605,10 @@ Partial Public Class AreaEngine
     Private Function GetAroundActors(ByVal center As IActor) As IActor()
         Dim movedArray() As Size = New Size(1) {}
         Select Case center.Direction
-            Case Direction.N : movedArray(0).Height = 32
-            Case Direction.S : movedArray(0).Height = -32
-            Case Direction.E : movedArray(0).Width = 32
-            Case Direction.W : movedArray(0).Width = -32
+            Case Direction.Down : movedArray(0).Height = 32
+            Case Direction.Up : movedArray(0).Height = -32
+            Case Direction.Right : movedArray(0).Width = 32
+            Case Direction.Left : movedArray(0).Width = -32
         End Select
         Dim result As List(Of IActor) = New List(Of IActor)(4)
         Dim i As Integer
@@ -831,11 +831,11 @@ NEXT_ACTOR:
 
         '空きスペースの天井があった場合だめなので再チェック
         If result Then
-            ' Terrain in the five heights starting at the piece Z plus thereZ blocks the step
-            ' when its collision bits overlap the piece's.
+            ' Terrain in the five heights starting at the piece's height above the actor's floor
+            ' plus thereZ blocks the step when its collision bits overlap the piece's.
             For Each moverGeo1 In moverGeo
                 Dim z As Integer
-                For z = moverGeo1.Z + thereZ To moverGeo1.Z + thereZ + 4
+                For z = moverGeo1.Z - hogeLevel2 + thereZ To moverGeo1.Z - hogeLevel2 + thereZ + 4
                     geo = theArea.GetThere(moverGeo1.X, moverGeo1.Y, z)
                     If geo IsNot Nothing Then
                         If (geo.T.C And moverGeo1.T.C) <> 0 Then
