@@ -42,32 +42,14 @@ Public Class CommandsTest
     End Sub
 
 #Region "The program, ticked by the test"
-    Private Shared Function FindSampleGame() As String
-        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(dir, "SampleGame"))
-            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        Return Path.Combine(dir, "SampleGame")
-    End Function
-
-    Private Shared Sub CopyFolder(ByVal src As String, ByVal dest As String)
-        Directory.CreateDirectory(dest)
-        For Each f As String In Directory.GetFiles(src)
-            File.Copy(f, Path.Combine(dest, Path.GetFileName(f)), True)
-        Next
-        For Each d As String In Directory.GetDirectories(src)
-            If Path.GetFileName(d) <> "Plugin" Then CopyFolder(d, Path.Combine(dest, Path.GetFileName(d)))
-        Next
-    End Sub
-
     ''' <summary>
     ''' A fresh copy of the sample game with fixed heroes and gold, and StdUtilLib as its only
     ''' plug-in.
     ''' </summary>
     Private Shared Sub PrepareGame()
         If Directory.Exists(GameDir) Then Directory.Delete(GameDir, True)
-        Dim sample As String = FindSampleGame()
-        CopyFolder(sample, GameDir)
+        Dim sample As String = ProgramTest.FindSampleGame()
+        ProgramTest.CopyFolder(sample, GameDir)
         Directory.CreateDirectory(Path.Combine(GameDir, "Plugin"))
         File.Copy(Path.Combine(sample, "Plugin", "StdUtilLib.dll"), Path.Combine(GameDir, "Plugin", "StdUtilLib.dll"))
         File.WriteAllText(Path.Combine(GameDir, "Hero.ini"), String.Join(vbLf, "[Hero1]", "Name=Alice", "HP=30", "[Hero2]", "Name=Bob", "HP=25", "[Hero3]", "Name=Carol", "HP=20", ""))
@@ -299,6 +281,42 @@ Public Class CommandsTest
         Assert.Equal("state 5 -1 0 0", RunUntil("state"))
         Key(False, Keys.Space)
         Key(False, Keys.A)
+    End Sub
+
+    <Fact>
+    Public Sub Job11_TabDoublesSpeedAltEnterTogglesFullScreenAltF4Closes()
+        Start("WindowKeys.txt")
+        Dim window As Form = CType(GetType(Johan_Sebastian_Bach).GetProperty("myAppWindow", Flags).GetValue(myGame, Nothing), Form)
+        window.Show()
+        RunUntil("started")
+        ' Sleep(1000) takes 63 frames of 16 ms, about half of that with Tab held.
+        Key(True, Keys.Tab)
+        Dim frames As Integer = 0
+        Do Until LogLines().Contains("slept")
+            Frame()
+            frames += 1
+        Loop
+        Key(False, Keys.Tab)
+        AssertNear(32, frames, 2)
+
+        ' Alt+Enter recreates the renderer full screen with the loaded textures, and back.
+        Dim tex As PropertyInfo = GetType(TextureInfo).GetProperty("RawTexture", Flags)
+        Dim title As TextureInfo = ElementArray(Of TextureInfo).Global("Title")
+        Dim oldTexture As Object = tex.GetValue(title, Nothing)
+        Dim windowed As Object = GameField("myRenderer")
+        Key(True, Keys.Alt Or Keys.Enter)
+        Assert.True(CBool(GameField("myFullScreen")))
+        Assert.NotSame(windowed, GameField("myRenderer"))
+        Assert.NotNull(tex.GetValue(title, Nothing))
+        Assert.NotSame(oldTexture, tex.GetValue(title, Nothing))
+        Key(True, Keys.Alt Or Keys.Enter)
+        Assert.False(CBool(GameField("myFullScreen")))
+        Assert.NotNull(tex.GetValue(title, Nothing))
+        Frame()
+
+        ' Alt+F4 closes the window, which ends the main loop.
+        Key(True, Keys.Alt Or Keys.F4)
+        Assert.True(CBool(GetType(GameEngineKernel).GetField("myEndOfTheWorld", Flags).GetValue(myGame)))
     End Sub
 
     <Fact>

@@ -5,7 +5,7 @@
 ''' </summary>
 Public Class ProgramTest
 
-    Private Shared Function FindSampleGame() As String
+    Friend Shared Function FindSampleGame() As String
         Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
         Do Until Directory.Exists(Path.Combine(dir, "SampleGame"))
             dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
@@ -13,13 +13,16 @@ Public Class ProgramTest
         Return Path.Combine(dir, "SampleGame")
     End Function
 
-    Private Shared Sub CopyFolder(ByVal src As String, ByVal dest As String)
+    ''' <summary>
+    ''' Copies the game folder without its Plugin folder, which is build output.
+    ''' </summary>
+    Friend Shared Sub CopyFolder(ByVal src As String, ByVal dest As String)
         Directory.CreateDirectory(dest)
         For Each f As String In Directory.GetFiles(src)
             File.Copy(f, Path.Combine(dest, Path.GetFileName(f)))
         Next
         For Each d As String In Directory.GetDirectories(src)
-            CopyFolder(d, Path.Combine(dest, Path.GetFileName(d)))
+            If Path.GetFileName(d) <> "Plugin" Then CopyFolder(d, Path.Combine(dest, Path.GetFileName(d)))
         Next
     End Sub
 
