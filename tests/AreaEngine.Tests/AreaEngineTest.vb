@@ -117,38 +117,6 @@ Sub OnError(messages, calls)
 End Sub
 "
 
-	''' <summary>
-	''' Loads plug-ins and ElementTypeInfo.ini the way the program does.
-	''' </summary>
-	Private Class Kernel
-		Inherits GameEngineKernel
-		Public Sub New()
-			MyBase.New(Nothing)
-			Fire()
-			Extinguish()
-		End Sub
-	End Class
-
-	''' <summary>
-	''' The calling engine, ticked like the boot engine; the area engine is its thread action.
-	''' </summary>
-	Private Class Caller
-		Inherits AppActionEngine
-		Public Sub New(ByVal script As ModuleInfo, ByVal ParamArray args As ScriptValue())
-			MyBase.New(Nothing, Nothing, script, args)
-		End Sub
-		Public Function Run() As ScriptValue
-			For i As Integer = 1 To 3000
-				If Not HasProcess Then Return DirectCast(Me, IActionResultSender).GetResult()
-				TickAllProcess(TimeSpan.FromMilliseconds(16))
-				MyBase.Tick(TimeSpan.FromMilliseconds(16))
-				' The block loader works on its own thread.
-				Thread.Sleep(1)
-			Next
-			Throw New TimeoutException()
-		End Function
-	End Class
-
 	Private Shared ReadOnly GameDir As String = SetUpGame()
 
 	Private Shared Sub WriteArea(ByVal dir As String, ByVal tag As String, ByVal binary As Boolean, ByVal broken As Boolean)
@@ -209,7 +177,9 @@ End Sub
 		WriteArea(dir, "Broken", False, True)
 		Environment.CurrentDirectory = dir
 
-		Dim k As New Kernel()
+		Dim k As New ProgramKernel()
+		k.Start()
+		k.Stop()
 		SystemInfo.SetGlobalData(SystemInfo.CreateInstance(Path.Combine(dir, "SystemInfo.ini")))
 		Dim enc As Text.Encoding = SystemInfo.Global.TextFileEncoding
 		ElementArray(Of TextureInfo).SetGlobalData(ElementArray(Of TextureInfo).Load(Of TextureArray)(File.OpenRead("TextureInfo.ini"), enc, "TextureInfo"))
@@ -236,7 +206,7 @@ End Sub
 	Private Shared Function Explore(ByVal area As String, ByVal mode As String) As ScriptValue
 		Assert.NotNull(GameDir)
 		Party.Reset()
-		Return New Caller(Johan_Sebastian_Bach.ParseModule("Caller"), area, mode).Run()
+		Return New CallingEngine(Johan_Sebastian_Bach.ParseModule("Caller"), area, mode).Run(3000)
 	End Function
 
 	''' <summary>

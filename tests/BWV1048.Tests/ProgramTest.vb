@@ -139,21 +139,6 @@ Public Class ProgramTest
         End Try
     End Sub
 
-    Private Class Kernel
-        Inherits GameEngineKernel
-        Public Sub New()
-            MyBase.New(Nothing)
-        End Sub
-        ''' <summary>
-        ''' Loads the plug-ins and ElementTypeInfo.ini of the current folder, as the program's start
-        ''' does first.
-        ''' </summary>
-        Public Sub Start()
-            Fire()
-            Extinguish()
-        End Sub
-    End Class
-
     <Fact>
     Public Sub SystemInfoFieldsComeFromTheFileAndFollowSetData()
         Dim dir As String = NewTempDir()
@@ -171,7 +156,9 @@ Public Class ProgramTest
             Dim oldDir As String = Environment.CurrentDirectory
             Environment.CurrentDirectory = dir
             Try
-                Call New Kernel().Start()
+                Dim k As New ProgramKernel()
+                k.Start()
+                k.Stop()
                 Dim si As SystemInfo = SystemInfo.CreateInstance(Path.Combine(dir, "SystemInfo.ini"))
                 Assert.Equal(New String() {"Fäntasy", "DejaVu Sans"}, si.GetFontNames())
                 Assert.Empty(si.GetMsgFontNames())

@@ -52,36 +52,6 @@ End Sub
 End Sub
 "
 
-	''' <summary>
-	''' Loads plug-ins and ElementTypeInfo.ini the way the program does.
-	''' </summary>
-	Private Class Kernel
-		Inherits GameEngineKernel
-		Public Sub New()
-			MyBase.New(Nothing)
-			Fire()
-			Extinguish()
-		End Sub
-	End Class
-
-	''' <summary>
-	''' The calling engine, ticked like the boot engine.
-	''' </summary>
-	Private Class Caller
-		Inherits AppActionEngine
-		Public Sub New(ByVal script As ModuleInfo, ByVal ParamArray args As ScriptValue())
-			MyBase.New(Nothing, Nothing, script, args)
-		End Sub
-		Public Function Run() As ScriptValue
-			For i As Integer = 1 To 1000
-				If Not HasProcess Then Return DirectCast(Me, IActionResultSender).GetResult()
-				TickAllProcess(TimeSpan.FromMilliseconds(16))
-				MyBase.Tick(TimeSpan.FromMilliseconds(16))
-			Next
-			Throw New TimeoutException()
-		End Function
-	End Class
-
 	Private Shared ReadOnly GameDir As String = SetUpGame()
 
 	Private Shared Function SetUpGame() As String
@@ -101,7 +71,9 @@ End Sub
 		File.WriteAllText(Path.Combine(dir, "Battle", "Battle.txt"), BattleScript)
 		File.WriteAllText(Path.Combine(dir, "Caller.txt"), CallerScript)
 		Environment.CurrentDirectory = dir
-		Dim k As New Kernel()
+		Dim k As New ProgramKernel()
+		k.Start()
+		k.Stop()
 		SystemInfo.SetGlobalData(SystemInfo.CreateInstance(Path.Combine(dir, "SystemInfo.ini")))
 		Dim enc As Text.Encoding = SystemInfo.Global.TextFileEncoding
 		ElementArray(Of TextureInfo).SetGlobalData(ElementArray(Of TextureInfo).Load(Of TextureArray)(File.OpenRead("TextureInfo.ini"), enc, "TextureInfo"))
@@ -116,8 +88,8 @@ End Sub
 	End Function
 
 	Private Shared Function RunBattle(ByVal mode As String, Optional ByVal reload As Boolean = False) As ScriptValue
-		Dim c As New Caller(Johan_Sebastian_Bach.ParseModule("Caller"), mode, reload)
-		Return c.Run()
+		Dim c As New CallingEngine(Johan_Sebastian_Bach.ParseModule("Caller"), mode, reload)
+		Return c.Run(1000)
 	End Function
 
 	<Fact>

@@ -53,22 +53,6 @@ Public Class ScriptEngineTest
         End Function
     End Class
 
-    Private Class Kernel
-        Inherits GameEngineKernel
-
-        Public Sub New()
-            MyBase.New(Nothing)
-        End Sub
-
-        Public Sub Start()
-            Fire()
-        End Sub
-
-        Public Sub [Stop]()
-            Extinguish()
-        End Sub
-    End Class
-
     Public Sub New()
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
     End Sub
@@ -110,7 +94,7 @@ Public Class ScriptEngineTest
 
     <Fact>
     Public Sub Job4_PluginCommandsFromScript()
-        Dim k As New Kernel()
+        Dim k As New ProgramKernel()
         k.Start()
         k.Stop()
 

@@ -11,7 +11,7 @@ Public Class RendererTest
 	''' columns are red, green, blue and the key colour.</summary>
 	Public Class GameFolder
 		Implements IDisposable
-		Private ReadOnly myKernel As New Kernel()
+		Private ReadOnly myKernel As New ProgramKernel()
 		Private ReadOnly myOldDir As String = Environment.CurrentDirectory
 
 		Public Sub New()
@@ -45,18 +45,6 @@ Public Class RendererTest
 			Environment.CurrentDirectory = myOldDir
 		End Sub
 
-		Private Class Kernel
-			Inherits GameEngineKernel
-			Public Sub New()
-				MyBase.New(Nothing)
-			End Sub
-			Public Sub Start()
-				Fire()
-			End Sub
-			Public Sub [Stop]()
-				Extinguish()
-			End Sub
-		End Class
 	End Class
 
 	Public Sub New(ByVal folder As GameFolder)
