@@ -151,11 +151,7 @@ End Sub
 
 	Private Shared Function SetUpGame() As String
 		Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
-		Dim sample As String = bin
-		Do Until Directory.Exists(Path.Combine(sample, "SampleGame"))
-			sample = Path.GetDirectoryName(sample)
-		Loop
-		sample = Path.Combine(sample, "SampleGame")
+		Dim sample As String = ProgramKernel.FindSampleGame()
 		Dim dir As String = Path.Combine(Path.GetTempPath(), "AreaEngineTest" & Guid.NewGuid().ToString("N"))
 		Directory.CreateDirectory(Path.Combine(dir, "Plugin"))
 		For Each name As String In {"ElementTypeInfo.ini", "SystemInfo.ini", "TextureInfo.ini"}

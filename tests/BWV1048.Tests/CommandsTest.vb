@@ -48,7 +48,7 @@ Public Class CommandsTest
     ''' </summary>
     Private Shared Sub PrepareGame()
         If Directory.Exists(GameDir) Then Directory.Delete(GameDir, True)
-        Dim sample As String = ProgramTest.FindSampleGame()
+        Dim sample As String = ProgramKernel.FindSampleGame()
         ProgramTest.CopyFolder(sample, GameDir)
         Directory.CreateDirectory(Path.Combine(GameDir, "Plugin"))
         File.Copy(Path.Combine(sample, "Plugin", "StdUtilLib.dll"), Path.Combine(GameDir, "Plugin", "StdUtilLib.dll"))

@@ -5,14 +5,6 @@
 ''' </summary>
 Public Class ProgramTest
 
-    Friend Shared Function FindSampleGame() As String
-        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(dir, "SampleGame"))
-            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        Return Path.Combine(dir, "SampleGame")
-    End Function
-
     ''' <summary>
     ''' Copies the game folder without its Plugin folder, which is build output.
     ''' </summary>
@@ -35,7 +27,7 @@ Public Class ProgramTest
     ''' script, and starts the program in the copy.
     ''' </summary>
     Private Shared Function StartGame(ByVal gameDir As String, ByVal heroData As String, ByVal ParamArray bootScript As String()) As Process
-        CopyFolder(FindSampleGame(), gameDir)
+        CopyFolder(ProgramKernel.FindSampleGame(), gameDir)
         ' Plugin is build output; the start needs the folder even when nothing is built into it.
         Directory.CreateDirectory(Path.Combine(gameDir, "Plugin"))
         File.WriteAllText(Path.Combine(gameDir, "Hero.ini"), "[Hero1]" & vbLf & "Name=Alice" & vbLf & "HP=30" & vbLf & heroData)

@@ -17,4 +17,15 @@ Friend Class ProgramKernel
     Public Sub [Stop]()
         Extinguish()
     End Sub
+
+    ''' <summary>
+    ''' The sample game folder, found upwards from the test's output folder.
+    ''' </summary>
+    Public Shared Function FindSampleGame() As String
+        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until System.IO.Directory.Exists(System.IO.Path.Combine(dir, "SampleGame"))
+            dir = System.IO.Path.GetDirectoryName(dir.TrimEnd(System.IO.Path.DirectorySeparatorChar))
+        Loop
+        Return System.IO.Path.Combine(dir, "SampleGame")
+    End Function
 End Class
