@@ -52,9 +52,9 @@ Partial Public Class ActionMessageWindow
                     Select Case s.Chars(sIndex + 1)
                         Case ","c
                             sIndex += 2
-                            ' Input is only awaited when at least two characters follow the marker
+                            ' Input is only awaited when at least one character follows the marker
                             ' or another line remains.
-                            If sIndex < s.Length - 1 OrElse index < Me.myLines.Length - 1 Then
+                            If sIndex < s.Length OrElse index < Me.myLines.Length - 1 Then
                                 Me.myContinuePage = True
                                 Me.myWaitForInput = True
                             End If
@@ -62,7 +62,7 @@ Partial Public Class ActionMessageWindow
                             Exit While
                         Case "."c
                             sIndex += 2
-                            If sIndex < s.Length - 1 OrElse index < Me.myLines.Length - 1 Then
+                            If sIndex < s.Length OrElse index < Me.myLines.Length - 1 Then
                                 Me.myNextPage = True
                                 Me.myWaitForInput = True
                             End If
@@ -90,9 +90,9 @@ Partial Public Class ActionMessageWindow
                     sIndex += 1
                 End If
             End While
-            ' A continued page remembers where to resume. Otherwise the line is finished and the
-            ' next one starts at offset 0.
-            If Me.myContinuePage Then
+            ' A continued page, or a new page with text left on the line, remembers where to
+            ' resume. Otherwise the line is finished and the next one starts at offset 0.
+            If Me.myContinuePage OrElse (Me.myNextPage AndAlso sIndex < s.Length) Then
                 Me.myNextIndex = sIndex
             Else
                 Me.myNextIndex = 0

@@ -36,8 +36,9 @@ Public MustInherit Class ActionWithTextWindow
 	End Sub
 
 	Protected Overrides Sub RenderTex(ByVal r As Renderer)
-		' Shifted by the frame so TextOut coordinate (0,0) lands on the client area's top-left.
-		r.Render(Bounds.X + FrameWidth, Bounds.Y + FrameWidth, Bounds.Width, Bounds.Height, 0, 0)
+		' Shifted by the frame so TextOut coordinate (0,0) lands on the client area's top-left, and
+		' cut to the client area's size.
+		r.Render(Bounds.X + FrameWidth, Bounds.Y + FrameWidth, Bounds.Width - FrameWidth * 2, Bounds.Height - FrameWidth * 2, 0, 0)
 	End Sub
 
 	''' <summary>

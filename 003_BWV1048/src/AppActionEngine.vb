@@ -98,6 +98,19 @@ Partial Public MustInherit Class AppActionEngine
             end if
          end if
       End Sub
+
+      ''' <summary>
+      ''' A fade-out ended early, as StopBGM does, still stops and disposes the track it owns.
+      ''' </summary>
+      Public Overrides Sub EndOfAction()
+         if (Not myFadeIn AndAlso myInstance IsNot Nothing) then
+            myInstance.SetVolume(0.0F)
+            myInstance.Stop()
+            myInstance.Dispose()
+            myInstance = nothing
+         end if
+         MyBase.EndOfAction()
+      End Sub
    End Class
 
    Private Class ActionImage
@@ -657,7 +670,10 @@ Partial Public MustInherit Class AppActionEngine
          If (info.GetHashCode() = id) Then
       info.EndOfAction()
       myInfoWindows.Remove(info)
-      myProcessData(MyBase.CurrentThread.Process).Remove(info)
+      ' Any process may close it, so it is taken from the list of the one that opened it.
+      For Each actions As List(Of Action) In myProcessData.Values
+         actions.Remove(info)
+      Next
       ' Leaving the loop straight after Remove is required. Continuing to enumerate a List
       ' after changing it throws InvalidOperationException.
       Exit For
@@ -814,7 +830,10 @@ Partial Public MustInherit Class AppActionEngine
          myBGMInstance = Johan_Sebastian_Bach.Global.GetAudioObject([params](0).AsString())
          myBGM = [params](0).AsString()
 
-         myBGMFaders.Add(New ActionBGMFader(AddressOf RemoveBGMFader, myBGMInstance, True, TimeSpan.FromMilliseconds([params](1).AsInt32)))
+         ' With audio disabled there is no object to play.
+         If (myBGMInstance IsNot Nothing) Then
+            myBGMFaders.Add(New ActionBGMFader(AddressOf RemoveBGMFader, myBGMInstance, True, TimeSpan.FromMilliseconds([params](1).AsInt32)))
+         End If
       End If
 
       Return CType(String.Empty, ScriptValue)

@@ -455,7 +455,7 @@ Public NotInheritable Class Area
         If data IsNot Nothing Then
             Me.myGeometries = data
         Else
-            Me.myGeometries = New GeometryData(99)()() {}
+            Me.myGeometries = Enumerable.Repeat(New GeometryData(-1)() {}, 100).ToArray()
             For Each blk As AreaBlock In Me.myBlocks.Values
                 blk.Unload()
             Next

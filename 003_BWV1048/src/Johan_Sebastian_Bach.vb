@@ -381,7 +381,7 @@ Partial Public NotInheritable Class Johan_Sebastian_Bach
         ' ファイルの保存処理
         Try
             ' If any write throws, every path in the list is deleted, including ones not yet
-            ' written, and delete errors are ignored.
+            ' written, and the renamed files are moved back; errors there are ignored.
             For i As Integer = 0 To path.Length - 1
                 File.WriteAllBytes(path(i), data(i))
             Next
@@ -390,6 +390,9 @@ Partial Public NotInheritable Class Johan_Sebastian_Bach
             Try
                 For i As Integer = 0 To path.Length - 1
                     File.Delete(path(i))
+                Next
+                For Each key As String In tmp.Keys
+                    File.Move(tmp(key), key)
                 Next
             Catch
             End Try

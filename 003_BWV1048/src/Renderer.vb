@@ -61,7 +61,9 @@ Public NotInheritable Class Renderer
             For Each t As TextureInfo In recList
                 ' Textures are reloaded from FilePath, so every recorded path must still
                 ' resolve.
-                t.RawTexture = dev.device.CreateTexture(GetBitmap(t.FilePath), SystemInfo.Global.Transparent)
+                Using bmp As Bitmap = GetBitmap(t.FilePath)
+                    t.RawTexture = dev.device.CreateTexture(bmp, SystemInfo.Global.Transparent)
+                End Using
             Next
             dev.myGDITextureList = bak
         Catch ex As Exception
@@ -173,12 +175,16 @@ Public NotInheritable Class Renderer
     End Function
     Private Shared Function GetBitmap(ByVal filePath As String) As Bitmap
         ' filePath must be an absolute URI, or New Uri throws. WebRequest accepts file as well
-        ' as http(s) schemes.
-        Return New Bitmap(System.Net.WebRequest.Create(New Uri(filePath)).GetResponse.GetResponseStream)
+        ' as http(s) schemes. The picture is copied, so the response is closed here.
+        Using res As System.Net.WebResponse = System.Net.WebRequest.Create(New Uri(filePath)).GetResponse, bmp As New Bitmap(res.GetResponseStream)
+            Return New Bitmap(bmp)
+        End Using
     End Function
     Public Sub Load(ByVal obj As TextureInfo)
         ThrowIfDisposed()
-        obj.Texture = Me.device.CreateTexture(GetBitmap(obj.FilePath), SystemInfo.Global.Transparent)
+        Using bmp As Bitmap = GetBitmap(obj.FilePath)
+            obj.Texture = Me.device.CreateTexture(bmp, SystemInfo.Global.Transparent)
+        End Using
     End Sub
     Public Sub Unload(ByVal obj As TextureInfo)
         ThrowIfDisposed()

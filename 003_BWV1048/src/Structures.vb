@@ -221,7 +221,7 @@ Partial Public NotInheritable Class SystemInfo
     End Function
     Public Function Duplicate(ByVal newTag As String) As SystemInfo
         Dim ret As New SystemInfo(newTag)
-        MyBase.CopyTo(ret)
+        CopyTo(ret)
         Return ret
     End Function
 
@@ -322,14 +322,13 @@ Partial Public NotInheritable Class SystemInfo
 
 
     ''' <summary>
-    ''' The font name arrays are copied by reference. SetData on a duplicate therefore also changes
-    ''' element 0 in the source's arrays.
+    ''' The font name arrays are copied, so SetData on a duplicate leaves the source's names alone.
     ''' </summary>
     Protected Overrides Sub CopyTo(ByVal dest As Element)
         MyBase.CopyTo(dest)
         Dim d As SystemInfo = CType(dest, SystemInfo)
-        d.myFontName = Me.myFontName
-        d.myMsgFontName = Me.myMsgFontName
+        d.myFontName = CType(Me.myFontName.Clone(), String())
+        d.myMsgFontName = CType(Me.myMsgFontName.Clone(), String())
         d.myScreenSize = Me.myScreenSize
         d.myTransparent = Me.myTransparent
         d.myWindowBackground = Me.myWindowBackground

@@ -223,7 +223,7 @@ Public MustInherit Class ElementArray(Of T As Element)
 	''' and the same instances are shared rather than copied.
 	''' </summary>
 	Private Sub InterpolateMissingElement(ByVal ref As ElementArray(Of T))
-		Dim currentHash As New Dictionary(Of String, T)(Count)
+		Dim currentHash As Dictionary(Of String, T) = CollectionUtil.CreateCaseInsensitiveDictionary(Of T)(Count)
 		For Each e1 As T In Me
 			currentHash.Add(e1.Tag, e1)
 		Next e1
@@ -286,14 +286,13 @@ Public MustInherit Class ElementArray(Of T As Element)
 			Dim line As String = reader.ReadLine()
 			While (line IsNot Nothing)
 				If (line.Length > 0) AndAlso Not (line.StartsWith(";")) Then
-					' The pattern is not anchored and is tried before the key=value pattern,
-					' so any line holding text inside square brackets starts a new element,
-					' even if it also contains "=".
-					Dim tagMatch As Match = Regex.Match(line, "\[\s*(.+)\s*\]", RegexOptions.Compiled)
+					' The pattern spans the whole line and is tried before the key=value
+					' pattern, so only a line that is a bracketed name starts a new element.
+					Dim tagMatch As Match = Regex.Match(line, "^\s*\[\s*(.+?)\s*\]\s*$", RegexOptions.Compiled)
 					If Not tagMatch.Success Then
-						' The key group is greedy, so the split falls at the last "=": "a=b=c"
-						' gives key "a=b" and value "c".
-						Dim dataMatch As Match = Regex.Match(line, "\s*(.+)\s*=\s*(.*)\s*", RegexOptions.Compiled)
+						' The key group is lazy, so the split falls at the first "=": "a=b=c"
+						' gives key "a" and value "b=c". Spaces around key and value are dropped.
+						Dim dataMatch As Match = Regex.Match(line, "^\s*(.+?)\s*=\s*(.*?)\s*$", RegexOptions.Compiled)
 						If (dataMatch.Success) Then
 							Dim key As String = dataMatch.Groups(1).Value
 							Dim value As String = dataMatch.Groups(2).Value

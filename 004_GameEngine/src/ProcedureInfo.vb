@@ -113,7 +113,8 @@ Friend Class ProcedureInfo
             Dim current As ScriptCommand = Me.myLines(i)
             Dim opcodeValue As Integer = current.Opcode
 
-            Select Case current.Opcode
+            ' A jump that lands on this line skips the load before it, so the two stay apart.
+            Select Case If(Me.myLabels.ContainsValue(i), Opcodes.NOP, current.Opcode)
                 ' The offsets 1 to 4 require each opcode listed here to be followed in Opcodes
                 ' by its local, argument, global and immediate forms, in that order;
                 ' reordering the enum breaks every fold here.
@@ -391,7 +392,7 @@ Friend Class ProcedureInfo
 ''' <returns>ラベルが参照している命令の位置。ラベルが存在しないか命令が発行されていない場合は -1 を返します。</returns>
     Public Function GetLabelIndex(ByVal name As String) As Integer
         Dim index As Integer = -1
-        Me.myLabels.TryGetValue(name, index)
+        If Not Me.myLabels.TryGetValue(name, index) Then index = -1
         Return index
     End Function
 
@@ -1026,7 +1027,7 @@ Friend Class ProcedureInfo
 
                     ParseCondition(tokens.GetRange(1, indexes(0) - 1))
                     Emit(Opcodes.JZ, lblElse)
-                    ParseExpression(tokens.GetRange(indexes(0) + 1, indexes(1) - indexes(0)), lblDo, lblFor)
+                    ParseExpression(tokens.GetRange(indexes(0) + 1, indexes(1) - indexes(0) - 1), lblDo, lblFor)
                     Emit(Opcodes.JMP, lblEnd)
                     MarkLabel(lblElse)
                     ParseExpression(tokens.GetRange(indexes(1) + 1, tokens.Count - indexes(1) - 1), lblDo, lblFor)

@@ -1343,9 +1343,9 @@ Partial Public MustInherit Class ScriptEngine
 
 #Region "ctor"
     ''' <summary>
-    ''' Main is entered first and each global initializer after it. The action stack is
-    ''' last-in-first-out, so the initializers run before Main in reverse order: with three of
-    ''' them, !init2! runs, then !init1!, then !init0!, then Main.
+    ''' Main is entered first and the global initializers after it, last to first. The action
+    ''' stack is last-in-first-out, so the initializers run before Main in declaration order: with
+    ''' three of them, !init0! runs, then !init1!, then !init2!, then Main.
     ''' </summary>
     Friend Sub New(ByVal process As ActionProcessInfo, ByVal script As ModuleInfo, ByVal ParamArray args() As ScriptValue)
       myProcess = process
@@ -1356,7 +1356,7 @@ Partial Public MustInherit Class ScriptEngine
 
       ' 初期化に必要な処理を追加
       Dim inits() As ProcedureInfo = script.GetGlobalInitializers()
-      For gcnt As Integer = 0 To inits.Length - 1
+      For gcnt As Integer = inits.Length - 1 To 0 Step -1
         ' This key form must match the one MapModuleToRuntimeSpace registers the initializers
         ' under.
         EnterProcedure("!" & "init" & gcnt & "!", New ScriptValue() {})
@@ -1692,8 +1692,9 @@ Partial Public MustInherit Class ScriptEngine
       ' Ending the procedure action hands the just-pushed return value on through
       ' ProcedureState.GetResult, which pops it from this thread's stack.
       pr.EndOfAction()
-      ' A RET without a value yields an empty instance. The extra pop removes that placeholder.
-      If retval.Instance Is Nothing Then
+      ' A RET without a value yields an empty instance. The extra pop removes that placeholder
+      ' where the action below pushed it back; elsewhere it was already taken.
+      If retval.Instance Is Nothing AndAlso myAction.Count > 0 AndAlso TypeOf myAction.Peek Is IActionResultReceiver Then
         Pop()
       End If
 
@@ -1790,7 +1791,8 @@ Partial Public MustInherit Class ScriptEngine
 
       ''' <summary>
       ''' Handles at most one queued event per tick. With no event pending and an idle procedure
-      ''' set, that procedure is entered on every tick.
+      ''' set, that procedure is entered on every frame tick; the zero-delta tick from
+      ''' GetNextCommand does not enter it again after it returns.
       ''' </summary>
       Public Overrides Sub Tick(ByVal delta As TimeSpan)
         If myThread.myRequestedEvent.Count > 0 Then
@@ -1805,7 +1807,7 @@ Partial Public MustInherit Class ScriptEngine
             ' Idle continue.
             EndOfAction()
           End If
-        ElseIf myOnIdle IsNot Nothing Then
+        ElseIf myOnIdle IsNot Nothing AndAlso delta <> TimeSpan.Zero Then
           myThread.EnterProcedure(myOnIdle, New ScriptValue() {})
         End If
       End Sub

@@ -136,9 +136,9 @@ Public Structure ScriptValue
         End Function
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            ' obj must be an IMath, and anything else throws InvalidCastException. Comparison goes
-            ' through CompareTo, so integer 2 equals real 2.0.
-            Return Me.CompareTo(DirectCast(obj, IMath)) = 0
+            ' Anything but an IMath is not equal. Comparison goes through CompareTo, so integer 2
+            ' equals real 2.0.
+            Return TypeOf obj Is IMath AndAlso Me.CompareTo(DirectCast(obj, IMath)) = 0
         End Function
 
         Public Function EqualsIF(ByVal other As IMath) As Boolean _
@@ -230,7 +230,7 @@ Public Structure ScriptValue
         End Function
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            Return Me.CompareTo(DirectCast(obj, IMath)) = 0
+            Return TypeOf obj Is IMath AndAlso Me.CompareTo(DirectCast(obj, IMath)) = 0
         End Function
 
         Public Function EqualsIF(ByVal other As IMath) As Boolean _
@@ -293,7 +293,7 @@ Public Structure ScriptValue
     End Function
 
     Public Function AsBoolean() As Boolean
-        Return DirectCast(v, IMath).ToInt32 <> 0
+        Return DirectCast(v, IMath).ToDouble <> 0
     End Function
 
     ''' <summary>
@@ -309,6 +309,8 @@ Public Structure ScriptValue
     End Function
 
     Public Overrides Function GetHashCode() As Integer
+        ' Numbers hash by their value as a real, so ScriptValue(2) and ScriptValue(2.0) agree.
+        If TypeOf v Is IMath Then Return DirectCast(v, IMath).ToDouble.GetHashCode
         Return v.GetHashCode
     End Function
 

@@ -92,6 +92,32 @@ Function Actors()
 	Return StdUtilLib.ListUtil.Create(At(1, 2, 0, 0), At(2, 2, 0, 2), At(2, 2, 0, 0))
 End Function
 
+' An info window opened here is closed by the Vault's process.
+Function Window()
+	RegisterEventHandler(""Closed"", ""OnClosed"")
+	OpenArea(""Vault"", ""Closer"")
+	Sleep(100)
+	RaiseEvent(""Close"", CreateInfoWindow(0, 0, 100, 40, StdUtilLib.ListUtil.Create(100), 1, 1))
+	Idle()
+	Return log
+End Function
+
+Sub OnClosed()
+	log = ""closed""
+	Quit()
+End Sub
+
+Function Closer()
+	RegisterEventHandler(""Close"", ""OnClose"")
+	Idle()
+End Function
+
+Sub OnClose(w)
+	CloseInfoWindow(w)
+	RaiseEvent(""Closed"")
+	Quit()
+End Sub
+
 Function Ground()
 	Dim result = StdUtilLib.ListUtil.Create()
 	Translocate("""", 1, 1, 0)
@@ -250,6 +276,28 @@ End Sub
 	Public Sub TextAndBinaryBlockFilesLoadTheSameGround()
 		Assert.Equal("[1,3,4,7]", Show(Explore("Room", "Ground")))
 		Assert.Equal("[1,3,4,7]", Show(Explore("Vault", "Ground")))
+	End Sub
+
+	''' <summary>
+	''' An info window may be closed by another area's process than the one that opened it.
+	''' </summary>
+	<Fact>
+	Public Sub AnInfoWindowIsClosedFromAnotherProcess()
+		Assert.Equal("closed", Explore("Room", "Window").AsString())
+	End Sub
+
+	''' <summary>
+	''' An area whose geometry was dropped, as when the party leaves it, has no tiles until its
+	''' blocks load again.
+	''' </summary>
+	<Fact>
+	Public Sub AnAreaWithItsGeometryDroppedHasNoTiles()
+		Dim dropped As New Area("Dropped")
+		dropped.SetGeometry(Nothing)
+		Assert.Null(dropped.GetThere(0, 0, 0))
+		Dim emptyZone() As Drawing.Point = Nothing
+		Assert.All(dropped.GetVisible(New Drawing.Rectangle(0, 0, 64, 64), emptyZone), Sub(layer) Assert.Empty(layer))
+		Assert.Equal(4, emptyZone.Length)
 	End Sub
 
 	''' <summary>

@@ -134,6 +134,13 @@ Public Class CommandsTest
         Return actions.OfType(Of AppActionEngine)().First()
     End Function
 
+    ''' <summary>The lines shown by the message window the boot script waits on.</summary>
+    Private Function MessageLines() As String
+        Dim thread As Object = CType(GetType(ScriptEngine).GetMethod("GetAllThreads", Flags).Invoke(BootEngine(), Nothing), Array).GetValue(0)
+        Dim window As Object = CType(thread.GetType().GetField("myAction", Flags).GetValue(thread), IEnumerable(Of GameEngine.Action)).First()
+        Return String.Join("|", CType(GetType(ActionMessageWindow).GetField("myCurrent", Flags).GetValue(window), List(Of String)))
+    End Function
+
     Private Shared Sub AssertNear(ByVal expected As Double, ByVal actual As Double, ByVal tolerance As Double)
         Assert.True(Math.Abs(expected - actual) <= tolerance, String.Format("expected {0} +- {1}, got {2}", expected, tolerance, actual))
     End Sub
@@ -148,6 +155,15 @@ Public Class CommandsTest
         Assert.DoesNotContain("msg", LogLines())
         Press(Keys.Return)
         RunUntil("msg")
+        ' The text after a new-page mark starts the next page; one character after a keep-page
+        ' mark on the last line still waits for a key.
+        Assert.Equal("left", MessageLines())
+        Press(Keys.Return)
+        Assert.Equal("right|end", MessageLines())
+        Press(Keys.Return)
+        Assert.Equal("right|end!", MessageLines())
+        Press(Keys.Return)
+        RunUntil("pages")
         ' MsgEx's callback runs after its last line, and its result is the window's.
         Assert.Equal("msgex 42", RunUntil("msgex"))
         Press(Keys.Down, Keys.Down, Keys.Up, Keys.Down, Keys.Return)
@@ -236,6 +252,11 @@ Public Class CommandsTest
         AssertNear(0.5, music.GetVolume(), 0.1)
         RunUntil("stopped")
         Assert.Equal(0.0F, music.GetVolume())
+        ' New music while the old one still fades out ends the old one at once.
+        RunUntil("again")
+        music = CType(bgm.GetValue(Nothing), AudioObject)
+        RunUntil("replaced")
+        Assert.Equal(0.0F, music.GetVolume())
     End Sub
 
     <Fact>
@@ -243,9 +264,9 @@ Public Class CommandsTest
         Start("Data.txt")
         Assert.Equal("gold 100", RunUntil("gold"))
         Assert.Equal("data Zed Zed 99 250", RunUntil("data"))
-        Assert.Equal("saved 3 Zed's game", RunUntil("saved"))
+        Assert.Equal("saved 3 Zed's game [a=b]", RunUntil("saved"))
         Dim slot As String = Path.Combine(GameDir, "Saved", "Slot3")
-        Assert.Contains("Note=Zed's game", File.ReadAllLines(Path.Combine(slot, "Header.ini")))
+        Assert.Contains("Note=Zed's game [a=b]", File.ReadAllLines(Path.Combine(slot, "Header.ini")))
         Assert.Contains("Gold=250", File.ReadAllLines(Path.Combine(slot, "GameInfo.ini")))
         Dim heros As String() = File.ReadAllLines(Path.Combine(slot, "Hero.ini"))
         Assert.Contains("Name=Zed", heros)
@@ -253,8 +274,10 @@ Public Class CommandsTest
         Assert.Contains("HP=99", heros)
         [Stop]()
 
+        ' Tags match without regard to case, also between the slot's files and the data before.
+        File.WriteAllText(Path.Combine(slot, "Hero.ini"), String.Join(vbLf, heros).Replace("[Hero2]", "[HERO2]"))
         Start("DataReload.txt", False)
-        Assert.Equal("header Zed's game", RunUntil("header"))
+        Assert.Equal("header Zed's game [a=b]", RunUntil("header"))
         Assert.Equal("slot0 100 Alice", RunUntil("slot0"))
         Assert.Equal("slot3 250 Zed 25 99", RunUntil("slot3"))
     End Sub

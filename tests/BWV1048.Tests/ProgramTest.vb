@@ -142,10 +142,11 @@ Public Class ProgramTest
                 "Cursor=0", "NextPage=0", "DataFileExt="".ini""", ""))
             ' Read in the encoding the type declares, since no SystemInfo is loaded yet.
             File.WriteAllText(Path.Combine(dir, "SystemInfo.ini"), String.Join(vbLf, _
-                "[SystemInfo]", "FontName=Fäntasy", "FontName=DejaVu Sans", "ScreenWidth=320", "ScreenHeight=200", _
+                "[SystemInfo]", "FontName=Fäntasy", "FontName=DejaVu Sans", "ScreenWidth = 320 ", "ScreenHeight=200", _
                 "Transparent=0xFFFF00FF", "WindowBackground=0x80000080", "Cursor=62", "NextPage=0x25BC", "DataFileExt=.dat", ""), _
                 System.Text.Encoding.Unicode)
             Dim oldDir As String = Environment.CurrentDirectory
+            Dim savedGlobal As SystemInfo = SystemInfo.Global
             Environment.CurrentDirectory = dir
             Try
                 Dim k As New ProgramKernel()
@@ -168,9 +169,36 @@ Public Class ProgramTest
                 si.SetData("TextColor", &HFF00FF00)
                 Assert.Equal("Serif", si.GetFontNames()(0))
                 Assert.Equal(Color.FromArgb(&HFF00FF00), si.TextColor)
+
+                ' A reset gives back the default's names, whatever the game set since.
+                SystemInfo.SetGlobalDefaultData(SystemInfo.CreateInstance(Path.Combine(dir, "SystemInfo.ini")))
+                SystemInfo.SetGlobalData(si)
+                SystemInfo.ResetToDefault()
+                SystemInfo.Global.SetData("FontName", "Serif")
+                SystemInfo.ResetToDefault()
+                Assert.Equal(New String() {"Fäntasy", "DejaVu Sans"}, SystemInfo.Global.GetFontNames())
             Finally
+                SystemInfo.SetGlobalData(savedGlobal)
                 Environment.CurrentDirectory = oldDir
             End Try
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A save that fails part way puts back the files it was to replace.
+    ''' </summary>
+    <Fact>
+    Public Sub AFailedSaveLeavesTheFormerFiles()
+        Dim dir As String = NewTempDir()
+        Directory.CreateDirectory(dir)
+        Try
+            Dim kept As String = Path.Combine(dir, "GameInfo.ini")
+            File.WriteAllText(kept, "old")
+            Assert.False(Johan_Sebastian_Bach.SafeWriteFiles({kept, Path.Combine(dir, "Missing", "Hero.ini")}, {New Byte() {1}, New Byte() {2}}, False))
+            Assert.Equal(New String() {kept}, Directory.GetFiles(dir))
+            Assert.Equal("old", File.ReadAllText(kept))
         Finally
             Directory.Delete(dir, True)
         End Try

@@ -79,16 +79,18 @@ Public Class ScriptEngineTest
         Assert.True(eng.Ended)
         Assert.Equal(99, eng.Result.AsInt32())
         Assert.Equal("10,9", eng.Values("add"))
-        Assert.Equal("10,Hi", eng.Values("init"))
+        Assert.Equal("10,Hi,20", eng.Values("init"))
         Assert.Equal("neg,zero,pos", eng.Values("classify"))
         Assert.Equal("22", eng.Values("for"))
         Assert.Equal("11,25", eng.Values("do"))
         Assert.Equal("5", eng.Values("goto"))
         Assert.Equal("2,7,4,-1,-1,0", eng.Values("logic"))
+        Assert.Equal("5,4", eng.Values("fold"))
         Assert.Equal("255,-16,4,3,16", eng.Values("num"))
         Assert.Equal("Hi--7", eng.Values("fmt"))
         Assert.Equal("-1,42,0", eng.Values("wait"))
         Assert.Equal("5", eng.Values("ping"))
+        Assert.Equal("2", eng.Values("idle"))
         Assert.Equal("1", eng.Values("end"))
     End Sub
 
@@ -103,6 +105,8 @@ Public Class ScriptEngineTest
         Assert.True(eng.Ended)
         Assert.Equal("4,7,3", eng.Values("list"))
         Assert.Equal("10,0", eng.Values("dict"))
+        Assert.Equal("1,real,-1", eng.Values("keys"))
+        Assert.Equal("2", eng.Values("search"))
         Assert.Equal("5,-1,16", eng.Values("math"))
     End Sub
 
@@ -138,6 +142,20 @@ Public Class ScriptEngineTest
         Dim handled() As ScriptValue = eng.Reports("handled")
         Assert.Equal(New DivideByZeroException().Message, handled(0).AsCollection().Single().AsString())
         Assert.Contains("Main", handled(1).AsCollection().Select(Function(v) v.AsString()))
+
+        ' Main returning a local that was never set ends the process without an error.
+        eng = New TestEngine(Compile(
+            "Sub OnError(messages, calls)" & vbLf &
+            "    Report(""handled"", messages)" & vbLf &
+            "End Sub" & vbLf &
+            "Sub Main()" & vbLf &
+            "    SetExceptionHandler(""OnError"")" & vbLf &
+            "    Dim unset" & vbLf &
+            "    Return unset" & vbLf &
+            "End Sub")).Run()
+        Assert.True(eng.Ended)
+        Assert.False(eng.Reports.ContainsKey("handled"))
+        Assert.Null(eng.Result.Instance)
     End Sub
 
     <Fact>

@@ -92,6 +92,13 @@ Public Class RendererTest
 		AssertColor(Color.Black, b.GetPixel(10, 19))
 	End Sub
 
+	''' <summary>Loading a texture leaves its file closed, so it can be written again.</summary>
+	<Fact>
+	Public Sub ALoadedTextureLeavesItsFileClosed()
+		Draw(Sub(r) r.Load(ElementArray(Of TextureInfo).Global("Stripes")))
+		File.Open("Stripes.png", FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+	End Sub
+
 	<Fact>
 	Public Sub NegativeSizeMirrorsTheSprite()
 		' Width -4 reads columns 3 to 0, as AreaEngine draws a tile with a negative ID; the
