@@ -87,20 +87,17 @@ Partial Public MustInherit Class AppActionEngine
             if (myDuration < myFadingTime) then
                myInstance.SetVolume(1.0F - Math.Min(CSng(MyDuration.Ticks / myFadingTime.Ticks), 1.0F))
             else
-               ' The fade-out owns the audio object from here on. It stops and disposes it,
-               ' which is why cmdStopBGM drops its own reference as soon as it hands the object
-               ' over.
-               myInstance.SetVolume(0.0F)
-               myInstance.Stop()
-               myInstance.Dispose()
-               myInstance = nothing
+               ' The fade-out owns the audio object from here on. EndOfAction stops and disposes
+               ' it, which is why cmdStopBGM drops its own reference as soon as it hands the
+               ' object over.
                EndOfAction()
             end if
          end if
       End Sub
 
       ''' <summary>
-      ''' A fade-out ended early, as StopBGM does, still stops and disposes the track it owns.
+      ''' A fade-out stops and disposes the track it owns, also when it is ended early, as
+      ''' StopBGM does.
       ''' </summary>
       Public Overrides Sub EndOfAction()
          if (Not myFadeIn AndAlso myInstance IsNot Nothing) then

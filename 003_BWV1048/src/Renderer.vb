@@ -61,9 +61,7 @@ Public NotInheritable Class Renderer
             For Each t As TextureInfo In recList
                 ' Textures are reloaded from FilePath, so every recorded path must still
                 ' resolve.
-                Using bmp As Bitmap = GetBitmap(t.FilePath)
-                    t.RawTexture = dev.device.CreateTexture(bmp, SystemInfo.Global.Transparent)
-                End Using
+                t.RawTexture = LoadTexture(dev.device, t.FilePath)
             Next
             dev.myGDITextureList = bak
         Catch ex As Exception
@@ -173,18 +171,17 @@ Public NotInheritable Class Renderer
         myGDITextureList.Add(New KeyValuePair(Of Size, TextureInfo)(New Size(width, height), result))
         Return result
     End Function
-    Private Shared Function GetBitmap(ByVal filePath As String) As Bitmap
+    Private Shared Function LoadTexture(ByVal device As GraphicDevice, ByVal filePath As String) As Texture
         ' filePath must be an absolute URI, or New Uri throws. WebRequest accepts file as well
-        ' as http(s) schemes. The picture is copied, so the response is closed here.
+        ' as http(s) schemes. The texture holds its own copy, so the picture and the response
+        ' are closed here.
         Using res As System.Net.WebResponse = System.Net.WebRequest.Create(New Uri(filePath)).GetResponse, bmp As New Bitmap(res.GetResponseStream)
-            Return New Bitmap(bmp)
+            Return device.CreateTexture(bmp, SystemInfo.Global.Transparent)
         End Using
     End Function
     Public Sub Load(ByVal obj As TextureInfo)
         ThrowIfDisposed()
-        Using bmp As Bitmap = GetBitmap(obj.FilePath)
-            obj.Texture = Me.device.CreateTexture(bmp, SystemInfo.Global.Transparent)
-        End Using
+        obj.Texture = LoadTexture(Me.device, obj.FilePath)
     End Sub
     Public Sub Unload(ByVal obj As TextureInfo)
         ThrowIfDisposed()
