@@ -410,10 +410,10 @@ Friend Class ProcedureInfo
     ''' </summary>
     ''' <param name="tokens">コマンドのトークン。</param>
     Public Sub ParseFunc(ByVal tokens As List(Of String))
-        Dim labels As New Stack(Of String)
+        Dim andAlsoEnds As New Stack(Of String)
         Dim i As Integer = tokens.Count - 1
 
-        Dim labels2 As New Stack(Of String)
+        Dim orElseEnds As New Stack(Of String)
 
         ' Tokens are scanned from the right, so the innermost, rightmost call is emitted first
         ' and the last argument of each call is loaded before the first.
@@ -459,28 +459,28 @@ Friend Class ProcedureInfo
                             ' operand is skipped and the pushed literal becomes the result.
                             If args(0) = "&2" Then
                                 Dim lblNext As String = DefineLabel(False)
-                                labels.Push(DefineLabel(False))
+                                andAlsoEnds.Push(DefineLabel(False))
 
                                 Emit(Opcodes.JNZ, lblNext)
                                 Emit(Opcodes.LDI, "0x0")
-                                Emit(Opcodes.JMP, labels.Peek())
+                                Emit(Opcodes.JMP, andAlsoEnds.Peek())
                                 MarkLabel(lblNext)
                             ElseIf args(0) = "&1" Then
                                 ' The &2 of the same AndAlso is always emitted before this,
                                 ' and any nested pair finishes in between, so the stacks pop
                                 ' in LIFO order.
-                                MarkLabel(labels.Pop())
+                                MarkLabel(andAlsoEnds.Pop())
                             ElseIf args(0) = "&&" Then
                             ElseIf args(0) = "|2" Then
                                 Dim lblNext As String = DefineLabel(False)
-                                labels2.Push(DefineLabel(False))
+                                orElseEnds.Push(DefineLabel(False))
 
                                 Emit(Opcodes.JZ, lblNext)
                                 Emit(Opcodes.LDI, "0xFFFFFFFF")
-                                Emit(Opcodes.JMP, labels2.Peek())
+                                Emit(Opcodes.JMP, orElseEnds.Peek())
                                 MarkLabel(lblNext)
                             ElseIf args(0) = "|1" Then
-                                MarkLabel(labels2.Pop())
+                                MarkLabel(orElseEnds.Pop())
                             ElseIf args(0) = "||" Then
                             ElseIf [Enum].IsDefined(GetType(Opcodes), args(0)) Then
                                 Emit(CType([Enum].Parse(GetType(Opcodes), args(0)), Opcodes))
@@ -995,7 +995,7 @@ Friend Class ProcedureInfo
             ParseFunc(tokens)
 
             ' StackOwnedCommand ならば Pop を出力する。
-            If myLines(myLines.Count - 1).Opcode < 10 OrElse 12 < myLines(myLines.Count - 1).Opcode Then
+            If myLines(myLines.Count - 1).Opcode < Opcodes.STL OrElse Opcodes.STG < myLines(myLines.Count - 1).Opcode Then
                 Emit(Opcodes.POP)
             End If
         End If
