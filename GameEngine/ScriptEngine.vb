@@ -304,8 +304,8 @@ Partial Public MustInherit Class ScriptEngine
       Dim natives As New List(Of NativeCommandImpl)(script_info.Value.Lines.Count)
       Dim args1 As New List(Of Integer)(natives.Capacity)
       Dim args2 As New List(Of Object)(natives.Capacity)
-      Dim copied As New List(Of Boolean)(natives.Capacity)
-      ' natives, args1, args2 and copied must each receive exactly one entry per line, because
+      Dim endsBatch As New List(Of Boolean)(natives.Capacity)
+      ' natives, args1, args2 and endsBatch must each receive exactly one entry per line, because
       ' they are zipped by index below.
       For Each lc As ScriptCommand In script_info.Value.Lines
         Dim cp As Boolean = False
@@ -577,9 +577,9 @@ Partial Public MustInherit Class ScriptEngine
           Else
             natives.Add(AddressOf ncCALLProc)
 
-            Dim rpi2 As RuntimeProcedureInfo = Nothing
-            If ret.TryGetValue(cmd, rpi2) Then
-              args2.Add(New Object() {cmd, rpi2})
+            Dim callee As RuntimeProcedureInfo = Nothing
+            If ret.TryGetValue(cmd, callee) Then
+              args2.Add(New Object() {cmd, callee})
             Else
               Throw New Exception(String.Format( _
               "不明なコマンド {0} がプロシージャ {1} の中で使用されています。", _
@@ -589,7 +589,7 @@ Partial Public MustInherit Class ScriptEngine
           cp = True
         End If
 
-        copied.Add(cp)
+        endsBatch.Add(cp)
       Next
       rpi.info = New List(Of NativeCommandInfo)(natives.Count)
       For i As Integer = 0 To natives.Count - 1
@@ -598,7 +598,7 @@ Partial Public MustInherit Class ScriptEngine
           .IMPL = natives(i)
           .ARG1 = args1(i)
           .ARG2 = args2(i)
-          .CP = copied(i)
+          .CP = endsBatch(i)
         End With
       Next
     Next
@@ -1159,19 +1159,19 @@ Partial Public MustInherit Class ScriptEngine
   ''' the loop. A thread removed mid-pass was terminated with Running = False and is skipped.
   ''' </summary>
   Protected Sub TickAllProcess(ByVal delta As TimeSpan)
-    For Each ativp As ActionThreadInfo In GetAllThreads()
-      If ativp.Running Then
+    For Each ati As ActionThreadInfo In GetAllThreads()
+      If ati.Running Then
         ' Commands and CallScript/RegisterThreadAction locate the executing thread through this
         ' field. It is non-null only inside the Try, so those calls throw when made outside a
         ' tick.
-        myTargetThread = ativp
+        myTargetThread = ati
         Try
-          ativp.Tick(delta)
+          ati.Tick(delta)
         Catch ex As Exception
-          ativp.Terminate(ex)
+          ati.Terminate(ex)
           ' A thread with an exception handler keeps running inside the handler. Only a thread
           ' with no handler is removed, and it reports the engine's current result.
-          If Not ativp.Running Then ativp.Process.RemoveThread(ativp, GetResult())
+          If Not ati.Running Then ati.Process.RemoveThread(ati, GetResult())
         Finally
           myTargetThread = Nothing
         End Try
@@ -1458,23 +1458,23 @@ Partial Public MustInherit Class ScriptEngine
       ' Runs the exception handler only for a real exception. Terminate(Nothing) from
       ' RemoveThread always stops the thread, even when a handler is set.
       If ex IsNot Nothing AndAlso myOnException <> String.Empty Then
-        Dim cs As New List(Of ScriptValue)(myCallStack.Count)
+        Dim callStack As New List(Of ScriptValue)(myCallStack.Count)
         For Each st As String In myCallStack
-          cs.Add(st)
+          callStack.Add(st)
         Next
         ' A Stack is filled outermost first, so the list built from it starts with the innermost
         ' exception message and ends with the outermost.
-        Dim ss As New Stack(Of ScriptValue)
-        ss.Push(ex.Message)
+        Dim messages As New Stack(Of ScriptValue)
+        messages.Push(ex.Message)
         Dim inner As Exception = ex.InnerException
         Do While inner IsNot Nothing
-          ss.Push(inner.Message)
+          messages.Push(inner.Message)
           inner = inner.InnerException
         Loop
         ' The handler receives (messages, call stack), with the most recent callee first. The
         ' call stack is not cleared, and the handler becomes the only action. When it returns,
         ' ExitProcedure finds no action left and removes the thread.
-        EnterProcedure(myOnException, New ScriptValue() {New ScriptValue(New List(Of ScriptValue)(ss)), New ScriptValue(cs)})
+        EnterProcedure(myOnException, New ScriptValue() {New ScriptValue(New List(Of ScriptValue)(messages)), New ScriptValue(callStack)})
       Else
         myCallStack.Clear()
         myRunning = False
@@ -1530,9 +1530,9 @@ Partial Public MustInherit Class ScriptEngine
     ''' the newest action is drawn over the older ones. Suspended threads are still drawn.
     ''' </summary>
     Friend Sub Render(ByVal r As IGraphicsDevice)
-      Dim ray() As Action = myAction.ToArray
-      Array.Reverse(ray)
-      For Each act As Action In ray
+      Dim actions() As Action = myAction.ToArray
+      Array.Reverse(actions)
+      For Each act As Action In actions
         act.Render(r)
       Next
     End Sub
@@ -1737,7 +1737,7 @@ Partial Public MustInherit Class ScriptEngine
     ''' メインスレッドを終了します。
     ''' </summary>
     Friend Sub Quit()
-      myRequestedEvent.Enqueue(DirectCast(Nothing, ScriptValue()))
+      myRequestedEvent.Enqueue(Nothing)
     End Sub
 #End Region
 
