@@ -210,11 +210,11 @@ Public MustInherit Class GameEngineKernel
         Dim perfCounter = GetPerformanceCounter()
         ' Counter ticks per frame. dwUser carries the target FPS, so a frequency of 10,000,000 at
         ' 60 FPS gives 166,666.
-        Dim perfFreq = GetPerformanceFrequency() \ dwUser
+        Dim countsPerFrame = GetPerformanceFrequency() \ dwUser
         ' Releases one frame per elapsed period. The cap of 10 matches the semaphore's maximum
         ' count, and Release beyond that maximum throws SemaphoreFullException.
-        While 10 > skip AndAlso perfCounter - lastTime >= perfFreq
-            lastTime += perfFreq
+        While 10 > skip AndAlso perfCounter - lastTime >= countsPerFrame
+            lastTime += countsPerFrame
             skip = Interlocked.Increment(mustSkipFrames)
             canGoNextFrame.Release()
         End While
@@ -255,7 +255,7 @@ Public MustInherit Class GameEngineKernel
             Dim ts = GetTimeSpan(lastFpsCheckpoint)
             ' Recomputed about once a second (10,000,000 TimeSpan ticks). For example, 61 frames
             ' over 1.02 s gives about 59.8.
-            If ts.Ticks >= 10000000 Then
+            If ts.Ticks >= TimeSpan.TicksPerSecond Then
                 SetCurrentFps(frames / ts.TotalSeconds)
                 lastFpsCheckpoint = GetPerformanceCounter()
                 frames = 0
