@@ -39,10 +39,10 @@ Public Module CollectionUtil
         Else
             ' Collections without an indexer are copied whole once, then the requested range
             ' is read from that copy.
-            Dim array2(source.Count - 1) As T
-            source.CopyTo(array2, 0)
+            Dim copy(source.Count - 1) As T
+            source.CopyTo(copy, 0)
             For i = 0 To array.Length - 1
-                array(i) = array2(index + i)
+                array(i) = copy(index + i)
             Next
         End If
         Return array

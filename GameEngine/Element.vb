@@ -70,26 +70,26 @@ Public MustInherit Class Element
 		' anything else becomes Str.
 		If TryParseInt32Dec(v, i) Then
 			t = KeyType.Int
-			Return CType(i, ScriptValue)
+			Return i
 		ElseIf v.StartsWith("0x") AndAlso TryParseInt32Hex(v.Substring(2), i) Then
 			t = KeyType.Hex
-			Return CType(i, ScriptValue)
+			Return i
 		ElseIf TryParseDouble(v, f) Then
 			t = KeyType.Real
-			Return CType(f, ScriptValue)
+			Return f
 		ElseIf System.Boolean.TryParse(v, b) Then
 			t = KeyType.Bool
-			Return CType(b, ScriptValue)
+			Return b
 		Else
 			t = KeyType.Str
-			Return CType(v, ScriptValue)
+			Return v
 		End If
 	End Function
 
 	Public Overridable Function GetData(ByVal name As String) As ScriptValue
 		If (myData.ContainsKey(name)) Then Return myData(name)
 		' A declared key named "Tag" takes precedence over the element's own tag.
-		If (CaseInsensitiveEquals(name, "Tag")) Then Return CType(Tag, ScriptValue)
+		If (CaseInsensitiveEquals(name, "Tag")) Then Return Tag
 		Throw New System.Exception(String.Format("プロパティ {0} は宣言されていません。", name))
 	End Function
 
@@ -126,16 +126,16 @@ Public MustInherit Class Element
 			If TypeOf currentValue.Instance IsNot IList(Of ScriptValue) Then
 				Select Case TypeInfo.GetKeyType(name)
 					Case KeyType.Int, KeyType.Hex
-						myData(name) = CType(value.AsInt32(), ScriptValue)
+						myData(name) = value.AsInt32()
 						Return
 					Case KeyType.Real
-						myData(name) = CType(value.AsDouble(), ScriptValue)
+						myData(name) = value.AsDouble()
 						Return
 					Case KeyType.Bool
-						myData(name) = CType(value.AsBoolean(), ScriptValue)
+						myData(name) = value.AsBoolean()
 						Return
 					Case KeyType.Str
-						myData(name) = CType(value.AsString(), ScriptValue)
+						myData(name) = value.AsString()
 						Return
 				End Select
 				Return
@@ -176,7 +176,7 @@ Public MustInherit Class Element
 	End Function
 
 	Public Function GetStringArray(ByVal name As String) As String()
-		Return CollectionUtil.ToStringArray((myData(name).AsCollection()))
+		Return CollectionUtil.ToStringArray(myData(name).AsCollection())
 	End Function
 
 	''' <summary>
@@ -302,7 +302,7 @@ Public MustInherit Class ElementArray(Of T As Element)
 							If (typeInfo IsNot Nothing) Then
 								current.SetData(key, value)
 							Else
-								TryCast(CType(current, Object), ElementTypeInfo).AddMember(key, value)
+								TryCast(current, ElementTypeInfo).AddMember(key, value)
 							End If
 						Else
 							Throw New System.Exception("設定ファイルに不正な行があります。")
@@ -366,47 +366,42 @@ Public MustInherit Class ElementArray(Of T As Element)
 
 					Select Case kind
 						Case KeyType.Int
-							For Each value2 As Integer In values
+							For Each item As Integer In values
 								writer.Write(key)
 								writer.Write("="c)
-								writer.WriteLine(value2.ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
-							Next value2
-							Exit Select
+								writer.WriteLine(item.ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
+							Next item
 						Case KeyType.Hex
-							For Each value2 As Integer In values
+							For Each item As Integer In values
 								writer.Write(key)
 								writer.Write("="c)
 								writer.Write("0x")
 								' Always eight uppercase digits: 255 is written as 0x000000FF
 								' and -1 as 0xFFFFFFFF.
-								writer.WriteLine(value2.ToString("X8", System.Globalization.NumberFormatInfo.InvariantInfo))
-							Next value2
-							Exit Select
+								writer.WriteLine(item.ToString("X8", System.Globalization.NumberFormatInfo.InvariantInfo))
+							Next item
 						Case KeyType.Real
-							For Each value2 As Double In values
+							For Each item As Double In values
 								writer.Write(key)
 								writer.Write("="c)
-								writer.WriteLine(value2.ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
-							Next value2
-							Exit Select
+								writer.WriteLine(item.ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
+							Next item
 						Case KeyType.Bool
-							For Each value2 As Boolean In values
+							For Each item As Boolean In values
 								writer.Write(key)
 								writer.Write("="c)
 								' Writes "True" or "False", which Boolean.Parse accepts on
 								' load.
-								writer.WriteLine(value2.ToString())
-							Next value2
-							Exit Select
+								writer.WriteLine(item.ToString())
+							Next item
 						Case KeyType.Str
-							For Each value2 As String In values
+							For Each item As String In values
 								writer.Write(key)
 								writer.Write("="c)
 								' Strings are written without quotes, so on reload they are
 								' parsed to the key's declared type.
-								writer.WriteLine(value2)
-							Next value2
-							Exit Select
+								writer.WriteLine(item)
+							Next item
 					End Select
 				Next key
 				writer.WriteLine(String.Empty)
@@ -475,7 +470,7 @@ Friend Class ElementTypeInfo
 				' stays the string 10.
 				If (s.StartsWith("""")) Then
 					myKeyType.Add(key, KeyType.Str)
-					myDefaultValue.Add(key, CType(s.Substring(1, s.Length - 2), ScriptValue))
+					myDefaultValue.Add(key, s.Substring(1, s.Length - 2))
 					Return
 				End If
 			Else
