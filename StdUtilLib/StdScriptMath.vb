@@ -59,7 +59,7 @@ Public Class StdScriptMath : Implements IHasCommand
         Return Double.Parse(params(0).AsString())
     End Function
 
-    Private Function GameEngine_IHasCommand_GetCommandMap() As System.Collections.Generic.IDictionary(Of System.String, GameEngine.CommandImpl) Implements GameEngine.IHasCommand.GetCommandMap
+    Private Function GetCommandMap() As System.Collections.Generic.IDictionary(Of System.String, GameEngine.CommandImpl) Implements GameEngine.IHasCommand.GetCommandMap
         ' Create Math commands
         Dim commandMap As New System.Collections.Generic.Dictionary(Of System.String, GameEngine.CommandImpl)
 
@@ -74,7 +74,7 @@ Public Class StdScriptMath : Implements IHasCommand
         Return commandMap
     End Function
 
-    Private Sub GameEngine_IHasCommand_SetTarget(ByVal obj As GameEngine.ScriptEngine) Implements GameEngine.IHasCommand.SetTarget
+    Private Sub SetTarget(ByVal obj As GameEngine.ScriptEngine) Implements GameEngine.IHasCommand.SetTarget
 
     End Sub
 End Class
