@@ -109,7 +109,7 @@ Public Class ListUtil : Implements IHasCommand
         commandMap.Add("Add", New CommandImpl(AddressOf cmdAdd))
         commandMap.Add("Insert", New CommandImpl(AddressOf cmdInsert))
         commandMap.Add("Remove", New CommandImpl(AddressOf cmdRemove))
-        commandMap.Add("IndexOf", New CommandImpl(AddressOf cmdindexOf))
+        commandMap.Add("IndexOf", New CommandImpl(AddressOf cmdIndexOf))
         commandMap.Add("Clear", New CommandImpl(AddressOf cmdClear))
         Return commandMap
     End Function
