@@ -181,16 +181,16 @@ Public Class BattleEngine
         ' Scans left to right in 16-pixel steps and stops once the box would pass the right screen
         ' edge. Rectangle.Empty means no free spot.
         While result.Right <= SystemInfo.Global.ScreenSize.Width
-            ' Despite its name, this flag stays True only when no placed enemy overlaps the
+            ' This flag stays True only when no placed enemy overlaps the
             ' candidate box. A True result is what makes the spot usable.
-            Dim intersect As Boolean = True
+            Dim isFree As Boolean = True
             For Each rc In rs
                 If rc.IntersectsWith(result) Then
-                    intersect = False
+                    isFree = False
                     Exit For
                 End If
             Next
-            If intersect Then
+            If isFree Then
                 Return result
             Else
                 result.Offset(OFFSET, 0)
