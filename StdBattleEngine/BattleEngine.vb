@@ -150,17 +150,17 @@ Public Class BattleEngine
             r(0).Bounds = rect
             Dim i As Integer
             For i = 0 To r.Length - 2
-                Dim orect As Rectangle = r(i).Bounds
-                Dim rect2 As Rectangle = r(i + 1).Bounds
-                rect2.X = orect.Right
-                r(i + 1).Bounds = rect2
+                Dim prevRect As Rectangle = r(i).Bounds
+                Dim nextRect As Rectangle = r(i + 1).Bounds
+                nextRect.X = prevRect.Right
+                r(i + 1).Bounds = nextRect
             Next
             Dim width As Integer = SystemInfo.Global.ScreenSize.Width - r(r.Length - 1).Bounds.Right
             Dim w As Integer = width \ 2
             For Each ri In r
-                Dim rect2 As Rectangle = ri.Bounds
-                rect2.Offset(w, 0)
-                ri.Bounds = rect2
+                Dim bounds As Rectangle = ri.Bounds
+                bounds.Offset(w, 0)
+                ri.Bounds = bounds
             Next
         End If
     End Sub
