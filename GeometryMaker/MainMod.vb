@@ -113,7 +113,7 @@ Public Module MainMod
                     For mx As Integer = 0 To map.Width - 1 Step 32
                         ' Edge blocks are clipped to the bitmap. For a width of 100, blocks start
                         ' at x 0, 32, 64 and 96, and the last one is 4 pixels wide.
-                        Dim r As New Rectangle(mx, my, Math.Min(CInt(mx + 32), map.Width) - mx, Math.Min(CInt(my + 32), map.Height) - my)
+                        Dim r As New Rectangle(mx, my, Math.Min(mx + 32, map.Width) - mx, Math.Min(my + 32, map.Height) - my)
                         Console.WriteLine("{0,4} ({1,4},{2,4})", index, mx, my)
                         ' Block files are numbered in row-major order, and that number is the last
                         ' field of the matching Block.ini line. The Block directory must already
