@@ -613,15 +613,15 @@ Partial Public Class AreaEngine
         Dim result As List(Of IActor) = New List(Of IActor)(4)
         Dim i As Integer
         For i = 0 To 1
-            Dim hogeFloor As Integer = 0
-            Dim hogeCeiling As Integer = 0
+            Dim floor As Integer = 0
+            Dim ceiling As Integer = 0
             Dim centerList As IList(Of GeometryData) = _
-                    GetActorGeometry(center, movedArray(i), hogeFloor, hogeCeiling)
+                    GetActorGeometry(center, movedArray(i), floor, ceiling)
             Dim actor As IActor
             For Each actor In ActorInCurrentProcess.Actors
                 If actor IsNot center Then
                     Dim actorGeo As GeometryData
-                    For Each actorGeo In GetActorGeometry(actor, Size.Empty, hogeFloor, hogeCeiling)
+                    For Each actorGeo In GetActorGeometry(actor, Size.Empty, floor, ceiling)
                         Dim geo As GeometryData
                         For Each geo In centerList
                             If New Cuboid(geo).IntersectsWith(New Cuboid(actorGeo)) Then
@@ -645,13 +645,13 @@ NEXT_ACTOR:
     ''' with terrain: a floor of 15 checks 15, 10, 5 and 0. Returns 0 when nothing is found.
     ''' </summary>
     Private Function GetGroundLevel(ByVal theArea As Area, ByVal theActor As IActor) As Integer
-        Dim hoge2 As Integer = 0
-        Dim hoge1 As Integer = 99
+        Dim moverCeiling As Integer = 0
+        Dim moverFloor As Integer = 99
         Dim moverGeo As GeometryData
-        For Each moverGeo In GetActorGeometry(theActor, Size.Empty, hoge1, hoge2)
-            If moverGeo.Z = hoge1 Then
+        For Each moverGeo In GetActorGeometry(theActor, Size.Empty, moverFloor, moverCeiling)
+            If moverGeo.Z = moverFloor Then
                 Dim z As Integer
-                For z = hoge1 To 0 Step -5
+                For z = moverFloor To 0 Step -5
                     If theArea.GetThere(moverGeo.X, moverGeo.Y, z) IsNot Nothing Then
                         Return z
                     End If
@@ -729,17 +729,17 @@ NEXT_ACTOR:
     ''' </summary>
     Private Function CheckGroundCollision(ByVal theArea As Area, ByVal theActor As IActor, _
                          ByVal ignoreCollision As Boolean, ByRef thereGeo As GeometryData) As Boolean
-        Dim hogeLevel As Integer = 0
-        Dim hogeLevel2 As Integer = 99
-        Dim moverGeo As IList(Of GeometryData) = GetActorGeometry(theActor, Size.Empty, hogeLevel2, hogeLevel)
+        Dim moverCeiling As Integer = 0
+        Dim moverFloor As Integer = 99
+        Dim moverGeo As IList(Of GeometryData) = GetActorGeometry(theActor, Size.Empty, moverFloor, moverCeiling)
         '地面の高さを求める
         Dim groundLevel As Integer = 0
         Dim result As Boolean = False
         Dim moverGeo1 As GeometryData
         Dim z As Integer
         For Each moverGeo1 In moverGeo
-            If moverGeo1.Z = hogeLevel2 Then
-                For z = hogeLevel2 To 0 Step -5
+            If moverGeo1.Z = moverFloor Then
+                For z = moverFloor To 0 Step -5
                     ' Only ground at or above the level found under earlier pieces is taken,
                     ' so the highest ground across the footprint wins.
                     If z >= groundLevel Then
@@ -758,7 +758,7 @@ NEXT_ACTOR:
             For Each moverGeo1 In moverGeo
                 ' Moves the copies to ground height, so the actor check compares the level the
                 ' actor would stand on.
-                moverGeo1.Z += (groundLevel - hogeLevel2)
+                moverGeo1.Z += (groundLevel - moverFloor)
             Next
 
             Dim theRecentCollidedActor As IActor = Nothing
@@ -779,9 +779,9 @@ NEXT_ACTOR:
     ''' </summary>
     Private Function CheckCollision(ByVal theArea As Area, ByVal theActor As IActor, ByVal vec As Direction, _
                     ByRef thereActor As IActor, ByRef thereZ As Integer) As Boolean
-        Dim hogeLevel As Integer = 0
-        Dim hogeLevel2 As Integer = 99
-        Dim moverGeo As IList(Of GeometryData) = GetActorGeometry(theActor, vec, hogeLevel2, hogeLevel)
+        Dim moverCeiling As Integer = 0
+        Dim moverFloor As Integer = 99
+        Dim moverGeo As IList(Of GeometryData) = GetActorGeometry(theActor, vec, moverFloor, moverCeiling)
         Dim result As Boolean
         thereActor = Nothing
         thereZ = 0
@@ -808,7 +808,7 @@ NEXT_ACTOR:
                 ' Walkers can climb or drop one level: from floor 10 the heights 15, 10 and 5
                 ' are tried in that order, and the highest footing across the pieces becomes
                 ' thereZ. With no footing at all, the step is blocked.
-                If moverGeo1.Z = hogeLevel2 Then
+                If moverGeo1.Z = moverFloor Then
                     '地面の高さを求める
                     For Each z As Integer In New Integer() {moverGeo1.Z + 5, _
                             moverGeo1.Z, moverGeo1.Z - 5}
@@ -825,7 +825,7 @@ NEXT_ACTOR:
             Next
         Else
             ' Hover vehicles keep their current floor and skip the footing search.
-            thereZ = hogeLevel2
+            thereZ = moverFloor
             result = True
         End If
 
@@ -835,7 +835,7 @@ NEXT_ACTOR:
             ' plus thereZ blocks the step when its collision bits overlap the piece's.
             For Each moverGeo1 In moverGeo
                 Dim z As Integer
-                For z = moverGeo1.Z - hogeLevel2 + thereZ To moverGeo1.Z - hogeLevel2 + thereZ + 4
+                For z = moverGeo1.Z - moverFloor + thereZ To moverGeo1.Z - moverFloor + thereZ + 4
                     geo = theArea.GetThere(moverGeo1.X, moverGeo1.Y, z)
                     If geo IsNot Nothing Then
                         If (geo.T.C And moverGeo1.T.C) <> 0 Then
@@ -848,7 +848,7 @@ NEXT_ACTOR:
         End If
 
         For Each moverGeo1 In moverGeo
-            moverGeo1.Z += (thereZ - hogeLevel2)
+            moverGeo1.Z += (thereZ - moverFloor)
         Next
 
         ' Any actor overlapping the target decides the result; terrain decides only when no
