@@ -331,21 +331,21 @@ Partial Public Class AreaEngine
 
         '現在表示中のエリアがある場合
         If CurrentArea IsNot Nothing AndAlso myAreaInfoMap.ContainsKey(myPrimaryActorProcess) Then
-            Dim myLoc As Point = myPrimaryActor.Bounds.Location
+            Dim actorLoc As Point = myPrimaryActor.Bounds.Location
             ' View rectangle with the 32-pixel actor tile at the screen centre. On a 640x480
             ' screen with the actor at (320, 320): left 320 + (32 - 640) \ 2 = 16, top 320 -
             ' 224 = 96.
-            Dim myBounds As Rectangle = New Rectangle(Fix(myLoc.X) + (32 - screenSize.Width) \ 2, _
-                                                      Fix(myLoc.Y) + (32 - screenSize.Height) \ 2, _
-                                                      screenSize.Width, screenSize.Height)
+            Dim viewBounds As Rectangle = New Rectangle(actorLoc.X + (32 - screenSize.Width) \ 2, _
+                                                        actorLoc.Y + (32 - screenSize.Height) \ 2, _
+                                                        screenSize.Width, screenSize.Height)
             ' Offset from world to screen pixels; in the same example, (304 - 320, 224 - 320)
             ' = (-16, -96).
-            Dim shift As Point = New Point((screenSize.Width - 32) \ 2 - myLoc.X, _
-                                           (screenSize.Height - 32) \ 2 - myLoc.Y)
+            Dim shift As Point = New Point((screenSize.Width - 32) \ 2 - actorLoc.X, _
+                                           (screenSize.Height - 32) \ 2 - actorLoc.Y)
 
             'その層を取得
-            Dim fesList() As Point = Nothing
-            layers = CurrentArea.GetVisible(myBounds, fesList)
+            Dim emptyZone() As Point = Nothing
+            layers = CurrentArea.GetVisible(viewBounds, emptyZone)
             ' Sorting each layer by texture keeps runs of one tile texture together for
             ' batching below.
             For Each layer As GeometryData() In layers
@@ -433,12 +433,12 @@ Partial Public Class AreaEngine
 
             '背景の地形に陰影がある場合
             Dim geoBG As GeometryData = CurrentArea.GetBGGeometry()
-            ' The background tile is drawn at each position in fesList before any layer.
+            ' The background tile is drawn at each position in emptyZone before any layer.
             If geoBG.T.Tex <> 0 Then
                 texId = geoBG.T.Tex
-                For z = 0 To fesList.Length - 1
-                    texXList.Add(fesList(z).X + shift.X)
-                    texYList.Add(fesList(z).Y + shift.Y)
+                For z = 0 To emptyZone.Length - 1
+                    texXList.Add(emptyZone(z).X + shift.X)
+                    texYList.Add(emptyZone(z).Y + shift.Y)
                 Next
                 ' Texture IDs are 1-based and run row by row across the sheet; the sign goes
                 ' into the width. With a 256-pixel sheet (tw = 8), ID 10 or -10 reads the cell
