@@ -411,17 +411,17 @@ Partial Public Class AreaEngine
                     End If
                 End SyncLock
 
-                Dim failBlock As String
+                Dim blockName As String
                 ' Loads the blocks PreloadRegion returns, then rebuilds the area geometry off
                 ' the game thread.
-                For Each failBlock In preparing.PreloadRegion(loc, prepareOther)
+                For Each blockName In preparing.PreloadRegion(loc, prepareOther)
                     Try
                         preparing.LoadBlock(Johan_Sebastian_Bach.GetStream( _
-                            Johan_Sebastian_Bach.MakeFilePath("Area", preparing.Tag, "Block", failBlock)), _
-                            failBlock)
+                            Johan_Sebastian_Bach.MakeFilePath("Area", preparing.Tag, "Block", blockName)), _
+                            blockName)
                     Catch e As Exception
                         ' Wraps the error with the block name; this also ends the thread.
-                        Throw New Exception(String.Format("ブロック {0} の読み込みに失敗しました。", failBlock), e)
+                        Throw New Exception(String.Format("ブロック {0} の読み込みに失敗しました。", blockName), e)
                     End Try
                 Next
                 Dim data As GeometryData()()() = preparing.MakeThem()
