@@ -107,8 +107,8 @@ Partial Public Class AreaEngine
     ''' the area is kept. An empty tag means the primary actor.
     ''' </summary>
     Private Function cmdTranslocate(ByVal params As ScriptValue()) As ScriptValue
-        Dim obj As IGlobalActor = DirectCast(GetActor(params(0).AsString()), IGlobalActor)
-        With obj
+        Dim theActor As IGlobalActor = DirectCast(GetActor(params(0).AsString()), IGlobalActor)
+        With theActor
             If params.Length > 4 Then
                 .Area = ElementArray(Of Area).Global(params(1).AsString())
                 .SetLocation(ParseCuboid(params, 2))

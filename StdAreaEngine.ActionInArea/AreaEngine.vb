@@ -266,21 +266,21 @@ Partial Public Class AreaEngine
     ''' One process per area: opening an area that is already open returns the existing process
     ''' ID and ignores args.
     ''' </summary>
-    Private Function OpenArea(ByVal obj As Area, ByVal args As ScriptValue()) As Integer
+    Private Function OpenArea(ByVal theArea As Area, ByVal args As ScriptValue()) As Integer
         Dim entry As KeyValuePair(Of ActionProcessInfo, AreaInfo)
         For Each entry In myAreaInfoMap
-            If entry.Value.Area Is obj Then
+            If entry.Value.Area Is theArea Then
                 Return entry.Key.GetHashCode()
             End If
         Next
 
         ' The ID handed to scripts is the process hash code; Teleport matches it against these
         ' keys.
-        Dim api As ActionProcessInfo = BeginProcess(obj.ScriptInfo, args)
+        Dim api As ActionProcessInfo = BeginProcess(theArea.ScriptInfo, args)
 
         Dim info As AreaInfo = New AreaInfo()
         myAreaInfoMap.Add(api, info)
-        info.Area = obj
+        info.Area = theArea
 
         '新しい API ID を返す
         Return api.GetHashCode()
