@@ -464,7 +464,7 @@ Partial Public MustInherit Class AppActionEngine
    End Function
 
    Private Function cmdAddHero([params] As ScriptValue()) As ScriptValue
-      Dim hrGiris As Hero = ElementArray(Of Hero).Global.Item([params](0).AsString())
+      Dim newHero As Hero = ElementArray(Of Hero).Global.Item([params](0).AsString())
 
       ' A joining hero is placed one 32-unit step from the current last hero, on the side
       ' opposite its facing, and takes the same facing. The first hero keeps its own location
@@ -484,13 +484,13 @@ Partial Public MustInherit Class AppActionEngine
                rect.Offset(32, 0, 0)
          End Select
 
-         hrGiris.SetLocation(rect)
-         hrGiris.Direction = last.Direction
+         newHero.SetLocation(rect)
+         newHero.Direction = last.Direction
       Else
-         hrGiris.Direction = Direction.Down
+         newHero.Direction = Direction.Down
       End If
 
-      Return AddHero(hrGiris)
+      Return AddHero(newHero)
    End Function
 
 
@@ -506,10 +506,10 @@ Partial Public MustInherit Class AppActionEngine
             ' the second of four heroes moves the fourth into the third's place and the third
             ' into the second's.
             For j As Integer = myHeroIds.Count - 2 To i Step -1
-               Dim onceki As Hero = CType(GetFighter(myHeroIds(j + 1)), Hero)
+               Dim nextHero As Hero = CType(GetFighter(myHeroIds(j + 1)), Hero)
                Dim currHero As Hero = CType(GetFighter(myHeroIds(j)), Hero)
-               onceki.SetLocation(currHero.Bounds)
-               onceki.Direction = currHero.Direction
+               nextHero.SetLocation(currHero.Bounds)
+               nextHero.Direction = currHero.Direction
 
             Next
 
@@ -540,10 +540,10 @@ Partial Public MustInherit Class AppActionEngine
          myHeroIds = New List(Of Integer)(order)
 
          For i As Integer = 0 To myHeroIds.Count - 1
-            Dim hrIndex As Hero = CType(GetFighter(myHeroIds(i)), Hero)
-            hrIndex.SetLocation(pos(i))
-            hrIndex.Direction = dirs(i)
-            hrIndex.OrderInClass = i + 1
+            Dim hr As Hero = CType(GetFighter(myHeroIds(i)), Hero)
+            hr.SetLocation(pos(i))
+            hr.Direction = dirs(i)
+            hr.OrderInClass = i + 1
          Next
 
       End If
@@ -631,19 +631,19 @@ Partial Public MustInherit Class AppActionEngine
 
    Private Function cmdCreateInfoWindow([params] As ScriptValue()) As ScriptValue
 
-   Dim hucreler() As Integer = CollectionUtil.ToInt32Array([params](4).AsCollection())
+   Dim widths() As Integer = CollectionUtil.ToInt32Array([params](4).AsCollection())
    ' Builds a grid of params(5) rows by params(6) columns, each cell an empty string.
    ' UpdateInfoWindow fills the cells later.
-   Dim metinler(0 To [params](5).AsInt32 - 1)() As String
+   Dim texts(0 To [params](5).AsInt32 - 1)() As String
 
-   For i As Integer = 0 To metinler.Length - 1
-      ReDim metinler(i)(0 To [params](6).AsInt32 - 1)
-      For j As Integer = 0 To metinler(i).Length - 1
-         metinler(i)(j) = String.Empty
+   For i As Integer = 0 To texts.Length - 1
+      ReDim texts(i)(0 To [params](6).AsInt32 - 1)
+      For j As Integer = 0 To texts(i).Length - 1
+         texts(i)(j) = String.Empty
       Next
    Next
 
-   myInfoWindows.Add(New ActionInfoWindow(AddressOf RemoveInfoWindow, ParseRectangle([params]), hucreler, metinler))
+   myInfoWindows.Add(New ActionInfoWindow(AddressOf RemoveInfoWindow, ParseRectangle([params]), widths, texts))
    Dim actions As List(Of Action) = Nothing
 
    ' The window is recorded under the running process, so EndProcess closes it if the script
