@@ -196,7 +196,7 @@ Partial Public MustInherit Class AppActionEngine
    Private Shared myFighters As Dictionary(Of Integer, Fighter) = New Dictionary(Of Integer, Fighter)(16)
 
    Protected Shared Function GetFighter(ByVal id As Integer) As Fighter
-      Return CType((myFighters.Item(id)), Fighter)
+      Return myFighters.Item(id)
    End Function
 
    Protected Shared Function AddFighter(ByVal who As Fighter) As Int32
@@ -224,7 +224,7 @@ Partial Public MustInherit Class AppActionEngine
          list.Add(CType(GetFighter(id), Hero))
       Next
 
-      Return CType(list.ToArray(), Hero())
+      Return list.ToArray()
    End Function
 
    Protected Shared Function GetHeros() As Int32()
@@ -402,9 +402,7 @@ Partial Public MustInherit Class AppActionEngine
    ''' Reads x, y, width and height from four consecutive arguments starting at start.
    ''' </summary>
    Private Shared Function ParseRectangle(ByVal [params] As ScriptValue(), ByVal start As Integer) As Rectangle
-      Dim rect As Rectangle = New Rectangle([params](start).AsInt32, [params](start + 1).AsInt32, [params](start + 2).AsInt32, [params](start + 3).AsInt32)
-
-      Return rect
+      Return New Rectangle([params](start).AsInt32, [params](start + 1).AsInt32, [params](start + 2).AsInt32, [params](start + 3).AsInt32)
    End Function
 
    Private Function cmdGetGameInfo([params] As ScriptValue()) As ScriptValue
@@ -413,7 +411,7 @@ Partial Public MustInherit Class AppActionEngine
 
    Private Function cmdSetGameInfo([params] As ScriptValue()) As ScriptValue
       GameInfo.Global.SetData([params](0).AsString(), [params](1))
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdGetData([params] As ScriptValue()) As ScriptValue
@@ -422,7 +420,7 @@ Partial Public MustInherit Class AppActionEngine
 
    Private Function cmdSetData([params] As ScriptValue()) As ScriptValue
       GetFighter([params](0).AsInt32()).SetData([params](1).AsString(), [params](2))
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdGetInfo([params] As ScriptValue()) As ScriptValue
@@ -431,14 +429,14 @@ Partial Public MustInherit Class AppActionEngine
 
    Private Function cmdSetInfo([params] As ScriptValue()) As ScriptValue
       Johan_Sebastian_Bach.Global.GetElement([params](0).AsString()).SetData([params](1).AsString(), [params](2))
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdGetHeroList([params] As ScriptValue()) As ScriptValue
       Dim list As List(Of ScriptValue) = New List(Of ScriptValue)(myHeroIds.Count)
 
       For i As Integer = 0 To myHeroIds.Count - 1
-         list.Add(CType(myHeroIds(i), ScriptValue))
+         list.Add(myHeroIds(i))
       Next
 
       Return New ScriptValue(list)
@@ -460,7 +458,7 @@ Partial Public MustInherit Class AppActionEngine
          End If
       Next
 
-      Return CType(result, ScriptValue)
+      Return result
    End Function
 
    Private Function cmdAddHero([params] As ScriptValue()) As ScriptValue
@@ -518,7 +516,7 @@ Partial Public MustInherit Class AppActionEngine
          End If
       Next
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdReorderHeros([params] As ScriptValue()) As ScriptValue
@@ -556,7 +554,7 @@ Partial Public MustInherit Class AppActionEngine
          Party.Global.SetLeader(Nothing)
       End If
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
 #End Region
@@ -570,7 +568,7 @@ Partial Public MustInherit Class AppActionEngine
          RegisterThreadAction(New ActionMessageWindow(AddressOf UnregisterThreadAction, Me, Nothing, result, CollectionUtil.ToStringArray([params])))
       End If
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdMsgEx([params] As ScriptValue()) As ScriptValue
@@ -581,7 +579,7 @@ Partial Public MustInherit Class AppActionEngine
          RegisterThreadAction(New ActionMessageWindow(AddressOf UnregisterThreadAction, Me, [params](0).AsString(), [params](1), CollectionUtil.ToStringArray(CollectionUtil.ToArray(Of ScriptValue)([params], 2))))
       End If
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdListBox([params] As ScriptValue()) As ScriptValue
@@ -595,19 +593,19 @@ Partial Public MustInherit Class AppActionEngine
       ElseIf ([params].Length = 11) Then
          RegisterThreadAction(New ActionMenu(AddressOf UnregisterThreadAction, Me, area, [params](4).AsString(), [params](5), [params](6).AsString(), [params](7), [params](8).AsString(), CollectionUtil.ToArray(Of ScriptValue)([params](9).AsCollection()), CollectionUtil.ToStringArray([params](10).AsCollection()), Nothing))
       ElseIf ([params].Length = 10) Then
-         RegisterThreadAction(New ActionMenu(AddressOf UnregisterThreadAction, Me, area, [params](4).AsString(), [params](5), String.Empty, CType(String.Empty, ScriptValue), [params](6).AsString(), CollectionUtil.ToArray(Of ScriptValue)([params](7).AsCollection()), CollectionUtil.ToStringArray([params](8).AsCollection()), CollectionUtil.ToStringArray([params](9).AsCollection())))
+         RegisterThreadAction(New ActionMenu(AddressOf UnregisterThreadAction, Me, area, [params](4).AsString(), [params](5), String.Empty, String.Empty, [params](6).AsString(), CollectionUtil.ToArray(Of ScriptValue)([params](7).AsCollection()), CollectionUtil.ToStringArray([params](8).AsCollection()), CollectionUtil.ToStringArray([params](9).AsCollection())))
       ElseIf ([params].Length = 9) Then
-         RegisterThreadAction(New ActionMenu(AddressOf UnregisterThreadAction, Me, area, [params](4).AsString(), [params](5), String.Empty, CType(String.Empty, ScriptValue), [params](6).AsString(), CollectionUtil.ToArray(Of ScriptValue)([params](7).AsCollection()), CollectionUtil.ToStringArray([params](8).AsCollection()), Nothing))
+         RegisterThreadAction(New ActionMenu(AddressOf UnregisterThreadAction, Me, area, [params](4).AsString(), [params](5), String.Empty, String.Empty, [params](6).AsString(), CollectionUtil.ToArray(Of ScriptValue)([params](7).AsCollection()), CollectionUtil.ToStringArray([params](8).AsCollection()), Nothing))
       End If
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdDialog([params] As ScriptValue()) As ScriptValue
       Dim area As Rectangle = ParseRectangle([params])
 
       RegisterThreadAction(New ActionSimpleMenu(AddressOf UnregisterThreadAction, area, CollectionUtil.ToStringArray(CollectionUtil.ToArray(Of ScriptValue)([params], 4))))
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdInputBox([params] As ScriptValue()) As ScriptValue
@@ -625,7 +623,7 @@ Partial Public MustInherit Class AppActionEngine
       Next
 
       RegisterThreadAction(New ActionInputBox(AddressOf UnregisterThreadAction, New Point(x, y), name, msg, max, valid))
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
 
@@ -656,7 +654,7 @@ Partial Public MustInherit Class AppActionEngine
    actions.Add(myInfoWindows(myInfoWindows.Count - 1))
 
    ' The window's hash code is the handle that CloseInfoWindow and UpdateInfoWindow search for.
-   Return CType((myInfoWindows(myInfoWindows.Count - 1).GetHashCode()), ScriptValue)
+   Return myInfoWindows(myInfoWindows.Count - 1).GetHashCode()
    End Function
 
    Private Function cmdCloseInfoWindow([params] As ScriptValue()) As ScriptValue
@@ -677,7 +675,7 @@ Partial Public MustInherit Class AppActionEngine
          End If
    Next
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdUpdateInfoWindow([params] As ScriptValue()) As ScriptValue
@@ -692,7 +690,7 @@ Partial Public MustInherit Class AppActionEngine
       End If
    Next
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdShowDetailInfoWindow([params] As ScriptValue()) As ScriptValue
@@ -706,27 +704,27 @@ Partial Public MustInherit Class AppActionEngine
    Next
 
    RegisterThreadAction(New ActionDatilInfoWindow(AddressOf UnregisterThreadAction, Me, ParseRectangle([params]), [params](4).AsString(), [params](5), opts, txts))
-   Return CType(String.Empty, ScriptValue)
+   Return String.Empty
    End Function
 
    Private Function cmdLoadTexture([params] As ScriptValue()) As ScriptValue
    Johan_Sebastian_Bach.Global.LoadTexture([params](0).AsString())
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdUnloadTexture([params] As ScriptValue()) As ScriptValue
    Johan_Sebastian_Bach.Global.UnloadTexture([params](0).AsString())
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
   End Function
 
    Private Function cmdLoadSound([params] As ScriptValue()) As ScriptValue
       Johan_Sebastian_Bach.Global.LoadSound([params](0).AsString())
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
   End Function
 
    Private Function cmdUnloadSound([params] As ScriptValue()) As ScriptValue
       Johan_Sebastian_Bach.Global.UnloadSound([params](0).AsString())
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
   End Function
 
    ''' <summary>
@@ -742,7 +740,7 @@ Partial Public MustInherit Class AppActionEngine
       ii.Mask = Color.FromArgb([params](9).AsInt32)
 
       myImages.Add(New ActionImage(AddressOf RemoveImage, ii, TimeSpan.FromMilliseconds([params](10).AsInt32)))
-      Return CType(myImages(myImages.Count - 1).GetHashCode(), ScriptValue)
+      Return myImages(myImages.Count - 1).GetHashCode()
    End Function
 
    Private Function cmdHideImage([params] As ScriptValue()) As ScriptValue
@@ -755,12 +753,12 @@ Partial Public MustInherit Class AppActionEngine
          End If
       Next
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdPutLabel([params] As ScriptValue()) As ScriptValue
    myLabels.Add(New ActionLabel(AddressOf RemoveLabel, ParseRectangle([params]), [params](4).AsString(), Color.FromArgb([params](5).AsInt32), TimeSpan.FromMilliseconds([params](6).AsInt32), TimeSpan.FromMilliseconds([params](7).AsInt32), TimeSpan.FromMilliseconds([params](8).AsInt32)))
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
 
@@ -779,14 +777,14 @@ Partial Public MustInherit Class AppActionEngine
    End If
 
    myLightFaders.Add(New ActionLightFader(AddressOf RemoveLightFader, from, src, TimeSpan.FromMilliseconds([params](0).AsInt32), Me))
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdResetLight([params] As ScriptValue()) As ScriptValue
    ' Keeps the current colour and fades only alpha to zero. Once the fader is removed,
    ' RemoveLightFader turns the light back into Color.Empty.
    myLightFaders.Add(New ActionLightFader(AddressOf RemoveLightFader, myLight, Color.FromArgb(0, myLight), TimeSpan.FromMilliseconds([params](0).AsInt32), Me))
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdPlaySound([params] As ScriptValue()) As ScriptValue
@@ -796,7 +794,7 @@ Partial Public MustInherit Class AppActionEngine
          audio.Play()
       End If
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    ''' <summary>
@@ -833,7 +831,7 @@ Partial Public MustInherit Class AppActionEngine
          End If
       End If
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdStopBGM([params] As ScriptValue()) As ScriptValue
@@ -846,7 +844,7 @@ Partial Public MustInherit Class AppActionEngine
          myBGMInstance = Nothing
       End If
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdSetBGMVolume([params] As ScriptValue()) As ScriptValue
@@ -855,7 +853,7 @@ Partial Public MustInherit Class AppActionEngine
          myBGMInstance.SetVolume([params](0).AsInt32 / 100.0F)
       End If
 
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdGetSavedGameHeader([params] As ScriptValue()) As ScriptValue
@@ -863,30 +861,30 @@ Partial Public MustInherit Class AppActionEngine
    End Function
 
    Private Function cmdSaveGame([params] As ScriptValue()) As ScriptValue
-      Return CType(SystemInfo.Global.SaveGame([params](0).AsInt32, CType([params](1).Instance, IDictionary(Of ScriptValue, ScriptValue))), ScriptValue)
+      Return SystemInfo.Global.SaveGame([params](0).AsInt32, CType([params](1).Instance, IDictionary(Of ScriptValue, ScriptValue)))
    End Function
 
    Private Function cmdGetInputState([params] As ScriptValue()) As ScriptValue
-      Return CType(Johan_Sebastian_Bach.Global.GetInputState(), ScriptValue)
+      Return Johan_Sebastian_Bach.Global.GetInputState()
    End Function
 
    Private Function cmdGetKeyState([params] As ScriptValue()) As ScriptValue
-      Return CType(Johan_Sebastian_Bach.Global.GetUnmappedKeyState(CType([params](0).AsInt32, Keys)), ScriptValue)
+      Return Johan_Sebastian_Bach.Global.GetUnmappedKeyState(CType([params](0).AsInt32, Keys))
    End Function
 
    Private Function cmdGetJoyState([params] As ScriptValue()) As ScriptValue
-      Return CType(Johan_Sebastian_Bach.Global.GetUnmappedJoyState([params](0).AsInt32), ScriptValue)
+      Return Johan_Sebastian_Bach.Global.GetUnmappedJoyState([params](0).AsInt32)
    End Function
 
    Private Function cmdMapKeyToInput([params] As ScriptValue()) As ScriptValue
       ' The script numbers inputs from 1, and the mapping works from 0.
       Johan_Sebastian_Bach.Global.MapKeyToInput(CType([params](0).AsInt32, Keys), [params](1).AsInt32 - 1)
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
    Private Function cmdMapButtonToInput([params] As ScriptValue()) As ScriptValue
    Johan_Sebastian_Bach.Global.MapButtonToInput([params](0).AsInt32, [params](1).AsInt32 - 1)
-      Return CType(String.Empty, ScriptValue)
+      Return String.Empty
    End Function
 
 
