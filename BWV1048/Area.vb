@@ -175,8 +175,6 @@ Public NotInheritable Class Area
             If g1.X <> g2.X Then
                 Return g1.X - g2.X
             End If
-            Dim r1 As IRenderable = g1.R
-            Dim r2 As IRenderable = g2.R
             If TypeOf g1.R Is Hero Then
                 If TypeOf g2.R Is Hero Then
                     'Hero should be bottommost priority:
@@ -392,57 +390,56 @@ Public NotInheritable Class Area
                 list.Add(blk.GetGeometry())
             End If
         Next
-        ' l and r track the minimum and maximum Y; t and b track the minimum and maximum X.
-        Dim l As Integer = Integer.MaxValue, t As Integer = Integer.MaxValue, r As Integer = Integer.MinValue, b As Integer = Integer.MinValue
+        Dim minY As Integer = Integer.MaxValue, minX As Integer = Integer.MaxValue, maxY As Integer = Integer.MinValue, maxX As Integer = Integer.MinValue
         For i As Integer = 0 To list.Count - 1
             Dim geos As GeometryData() = list.Item(i)
             For j As Integer = 0 To geos.Length - 1
                 Dim p As GeometryData = geos(j)
-                l = Math.Min(p.Y, l)
-                t = Math.Min(p.X, t)
-                r = Math.Max(p.Y, r)
-                b = Math.Max(p.X, b)
+                minY = Math.Min(p.Y, minY)
+                minX = Math.Min(p.X, minX)
+                maxY = Math.Max(p.Y, maxY)
+                maxX = Math.Max(p.X, maxX)
             Next
         Next
         ' With no tiles the sentinels remain, so they are reset to scan only cell (0,0).
-        If l = Integer.MaxValue Then
-            l = 0 : r = 0
+        If minY = Integer.MaxValue Then
+            minY = 0 : maxY = 0
         End If
-        If t = Integer.MaxValue Then
-            t = 0 : b = 0
+        If minX = Integer.MaxValue Then
+            minX = 0 : maxX = 0
         End If
         For i As Integer = 0 To list.Count - 1
             Dim geos As GeometryData() = list.Item(i)
             For j As Integer = 0 To geos.Length - 1
                 Dim g As GeometryData = geos(j)
                 ' For example, a minimum Y of 320 and a tile Y of 384 give row index 2.
-                Me.geo_buf(g.Z)((g.Y - l) \ 32)((g.X - t) \ 32) = g
+                Me.geo_buf(g.Z)((g.Y - minY) \ 32)((g.X - minX) \ 32) = g
             Next
         Next
-        Dim l1 As Integer = (r - l) \ 32, t1 As Integer = (b - t) \ 32
+        Dim lastRow As Integer = (maxY - minY) \ 32, lastColumn As Integer = (maxX - minX) \ 32
         Dim result(99)()() As GeometryData
-        Dim slist As List(Of GeometryData()) = New List(Of GeometryData())(l1)
-        Dim list2 As New List(Of GeometryData)(t1)
+        Dim rows As List(Of GeometryData()) = New List(Of GeometryData())(lastRow)
+        Dim row As New List(Of GeometryData)(lastColumn)
         For z As Integer = 0 To 99
             Dim src()() As GeometryData = Me.geo_buf(z)
-            For i As Integer = 0 To l1
-                Dim src2() As GeometryData = src(i)
-                For j As Integer = 0 To t1
-                    Dim g As GeometryData = src2(j)
+            For i As Integer = 0 To lastRow
+                Dim srcRow() As GeometryData = src(i)
+                For j As Integer = 0 To lastColumn
+                    Dim g As GeometryData = srcRow(j)
                     If g IsNot Nothing Then
                         ' Each slot is cleared as it is read, so geo_buf is empty for the next
                         ' call.
-                        src2(j) = Nothing
-                        list2.Add(g)
+                        srcRow(j) = Nothing
+                        row.Add(g)
                     End If
                 Next
-                If 0 < list2.Count Then
-                    slist.Add(list2.ToArray())
-                    list2.Clear()
+                If 0 < row.Count Then
+                    rows.Add(row.ToArray())
+                    row.Clear()
                 End If
             Next
-            result(z) = slist.ToArray()
-            slist.Clear()
+            result(z) = rows.ToArray()
+            rows.Clear()
         Next
         Return result
     End Function
@@ -541,17 +538,17 @@ Public NotInheritable Class Area
             Dim list As New List(Of Point)((Area.prevBounds.Width \ 32) * (Area.prevBounds.Height \ 32))
             For y As Integer = Area.prevBounds.Top To Area.prevBounds.Bottom - 1 Step 32
                 For x As Integer = Area.prevBounds.Left To Area.prevBounds.Right - 1 Step 32
-                    Dim f As Boolean = True
+                    Dim isEmpty As Boolean = True
                     For i As Integer = li To Area.prevVisible(0).Length - 1
                         With Area.prevVisible(0)(i)
                             If .X = x AndAlso .Y = y Then
-                                f = False
+                                isEmpty = False
                                 li = i
                                 Exit For
                             End If
                         End With
                     Next
-                    If f Then
+                    If isEmpty Then
                         list.Add(New Point(x, y))
                     End If
                 Next
