@@ -90,7 +90,7 @@ Public Structure Cuboid
     ''' One tile: 32 by 32 pixels and one height step of 5.
     ''' </summary>
     Public Sub New(ByVal x As Integer, ByVal y As Integer, ByVal z As Integer)
-        Me.New(New Vector(x, 32), New Vector(y, 32), New Vector(z, 5))
+        Me.New(New Vector(x, Area.CellWidth), New Vector(y, Area.CellHeight), New Vector(z, 5))
     End Sub
     Public Sub New(ByVal geo As GeometryData)
         Me.New(geo.X, geo.Y, geo.Z)

@@ -473,13 +473,13 @@ Partial Public MustInherit Class AppActionEngine
 
          Select Case last.Direction
             Case Direction.Down
-               rect.Offset(0, -32, 0)
+               rect.Offset(0, -Area.CellHeight, 0)
             Case Direction.Up
-               rect.Offset(0, 32, 0)
+               rect.Offset(0, Area.CellHeight, 0)
             Case Direction.Right
-               rect.Offset(-32, 0, 0)
+               rect.Offset(-Area.CellWidth, 0, 0)
             Case Direction.Left
-               rect.Offset(32, 0, 0)
+               rect.Offset(Area.CellWidth, 0, 0)
          End Select
 
          newHero.SetLocation(rect)

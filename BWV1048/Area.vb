@@ -151,7 +151,7 @@ Public NotInheritable Class Area
         For i As Integer = 0 To geo.Length - 1
             With geo(i)
                 Dim g As New GeometryData(ref)
-                g.X = (.X + x) * 32 : g.Y = (.Y + y) * 32 : g.Z = .Z + z
+                g.X = (.X + x) * Area.CellWidth : g.Y = (.Y + y) * Area.CellHeight : g.Z = .Z + z
                 g.M = .M : g.T = .T
                 result(i) = g
             End With
@@ -352,14 +352,14 @@ Public NotInheritable Class Area
             Dim ty As Integer = row(0).Y
             If ty < y Then
                 Continue For
-            ElseIf y + 32 <= ty Then
+            ElseIf y + Area.CellHeight <= ty Then
                 Return Nothing
             End If
             For ix As Integer = 0 To row.Length - 1
                 Dim tx As Integer = row(ix).X
                 If tx < x Then
                     Continue For
-                ElseIf x + 32 <= tx Then
+                ElseIf x + Area.CellWidth <= tx Then
                     Return Nothing
                 End If
                 Return row(ix)
@@ -413,10 +413,10 @@ Public NotInheritable Class Area
             For j As Integer = 0 To geos.Length - 1
                 Dim g As GeometryData = geos(j)
                 ' For example, a minimum Y of 320 and a tile Y of 384 give row index 2.
-                Me.geo_buf(g.Z)((g.Y - minY) \ 32)((g.X - minX) \ 32) = g
+                Me.geo_buf(g.Z)((g.Y - minY) \ Area.CellHeight)((g.X - minX) \ Area.CellWidth) = g
             Next
         Next
-        Dim lastRow As Integer = (maxY - minY) \ 32, lastColumn As Integer = (maxX - minX) \ 32
+        Dim lastRow As Integer = (maxY - minY) \ Area.CellHeight, lastColumn As Integer = (maxX - minX) \ Area.CellWidth
         Dim result(99)()() As GeometryData
         Dim rows As List(Of GeometryData()) = New List(Of GeometryData())(lastRow)
         Dim row As New List(Of GeometryData)(lastColumn)
@@ -535,9 +535,9 @@ Public NotInheritable Class Area
             ' visited in the same Y-then-X order as the tiles, so li resumes the search from the
             ' last match.
             Dim li As Integer = 0
-            Dim list As New List(Of Point)((Area.prevBounds.Width \ 32) * (Area.prevBounds.Height \ 32))
-            For y As Integer = Area.prevBounds.Top To Area.prevBounds.Bottom - 1 Step 32
-                For x As Integer = Area.prevBounds.Left To Area.prevBounds.Right - 1 Step 32
+            Dim list As New List(Of Point)((Area.prevBounds.Width \ Area.CellWidth) * (Area.prevBounds.Height \ Area.CellHeight))
+            For y As Integer = Area.prevBounds.Top To Area.prevBounds.Bottom - 1 Step Area.CellHeight
+                For x As Integer = Area.prevBounds.Left To Area.prevBounds.Right - 1 Step Area.CellWidth
                     Dim isEmpty As Boolean = True
                     For i As Integer = li To Area.prevVisible(0).Length - 1
                         With Area.prevVisible(0)(i)
