@@ -535,7 +535,7 @@ Partial Public NotInheritable Class Johan_Sebastian_Bach
         Inherits ActionWithText
         Private myFPS As Double = 0.0#
         Protected Overrides Sub RenderTex(ByVal r As Renderer)
-            r.Render(Bounds.X, Bounds.Y, Bounds.Width, Bounds.Height, 0, 0, 16 << 3)
+            r.Render(Bounds.X, Bounds.Y, Bounds.Width, Bounds.Height, 0, 0, 128)
         End Sub
         Protected Overrides Sub TextOut()
             ' Right-aligned in five characters with one decimal: 59.94 shows as " 59.9".
@@ -635,12 +635,12 @@ Partial Public NotInheritable Class Johan_Sebastian_Bach
                                 Area.LoadGlobalActorMaterial(Johan_Sebastian_Bach.GetStream(Johan_Sebastian_Bach.MakeFilePath("Area", "ActorMaterial")))
                                 Area.LoadGlobalAnimation(Johan_Sebastian_Bach.GetStream(Johan_Sebastian_Bach.MakeFilePath("Area", "Animation")))
                                 Area.SetGlobalScript(Johan_Sebastian_Bach.ParseModule(Util.CombinePath("Area", "Area")))
-                                For Each area2 As Area In ElementArray(Of Area).[Global]
-                                    area2.LoadMaterial(Johan_Sebastian_Bach.GetStream(Johan_Sebastian_Bach.MakeFilePath("Area", area2.Tag, "AreaMaterial")))
-                                    area2.LoadActorMaterial(Johan_Sebastian_Bach.GetStream(Johan_Sebastian_Bach.MakeFilePath("Area", area2.Tag, "ActorMaterial")))
-                                    area2.LoadAnimation(Johan_Sebastian_Bach.GetStream(Johan_Sebastian_Bach.MakeFilePath("Area", area2.Tag, "Animation")))
-                                    area2.LoadBlockName(Johan_Sebastian_Bach.GetStream(Johan_Sebastian_Bach.MakeFilePath("Area", area2.Tag, "Block")))
-                                    area2.SetScript(Johan_Sebastian_Bach.ParseModule(Util.CombinePath("Area", area2.Tag, "Script")))
+                                For Each area As Area In ElementArray(Of Area).[Global]
+                                    area.LoadMaterial(Johan_Sebastian_Bach.GetStream(Johan_Sebastian_Bach.MakeFilePath("Area", area.Tag, "AreaMaterial")))
+                                    area.LoadActorMaterial(Johan_Sebastian_Bach.GetStream(Johan_Sebastian_Bach.MakeFilePath("Area", area.Tag, "ActorMaterial")))
+                                    area.LoadAnimation(Johan_Sebastian_Bach.GetStream(Johan_Sebastian_Bach.MakeFilePath("Area", area.Tag, "Animation")))
+                                    area.LoadBlockName(Johan_Sebastian_Bach.GetStream(Johan_Sebastian_Bach.MakeFilePath("Area", area.Tag, "Block")))
+                                    area.SetScript(Johan_Sebastian_Bach.ParseModule(Util.CombinePath("Area", area.Tag, "Script")))
                                 Next
                             Case "Vehicle"
                                 ElementArray(Of Vehicle).SetGlobalData(New VehicleArray(CType(elm, IList(Of Vehicle))))
