@@ -142,7 +142,7 @@ Public Class ActionInputBox
 #End Region
 
 	Public Function GetResult() As ScriptValue Implements IActionResultSender.GetResult
-		Return CStr(myCurrentText.ToString)
+		Return myCurrentText.ToString()
 	End Function
 
 End Class

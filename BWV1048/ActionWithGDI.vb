@@ -20,7 +20,7 @@ Public MustInherit Class ActionWithGDI
             myGdiTex = Nothing
         End If
     End Sub
-    Private Sub dispose_() Implements IDisposableAction.Dispose
+    Private Sub IDisposableAction_Dispose() Implements IDisposableAction.Dispose
         Me.Dispose()
     End Sub
 

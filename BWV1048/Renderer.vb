@@ -78,20 +78,20 @@ Public NotInheritable Class Renderer
     Public Sub New(ByVal presentTarget As Form, ByVal fullScreen As Boolean)
         Const zBit As Integer = 16
         Dim backSurf As RenderTarget() = Nothing
-        Dim re As Size = SystemInfo.Global.ScreenSize
+        Dim screenSize As Size = SystemInfo.Global.ScreenSize
 
         If Not fullScreen Then
             presentTarget.FormBorderStyle = FormBorderStyle.FixedSingle
             presentTarget.TopMost = False
             ' Makes the client area the same size as the back buffer created on the next line.
-            presentTarget.ClientSize = re
-            Me.device = New GraphicDevice(re.Width, re.Height, 1, backSurf)
+            presentTarget.ClientSize = screenSize
+            Me.device = New GraphicDevice(screenSize.Width, screenSize.Height, 1, backSurf)
             backBuffer = backSurf(0)
             Me.device.SetPresentTarget(presentTarget)
         Else
             presentTarget.FormBorderStyle = FormBorderStyle.None
             presentTarget.TopMost = True
-            Me.device = New GraphicDevice(presentTarget, re.Width, re.Height, zBit, 1, backSurf)
+            Me.device = New GraphicDevice(presentTarget, screenSize.Width, screenSize.Height, zBit, 1, backSurf)
             backBuffer = backSurf(0)
         End If
     End Sub

@@ -148,7 +148,7 @@ Partial Public NotInheritable Class SystemInfo
         ' Every type whose "Save" metadata is true (false when absent) gets its own file in the
         ' slot directory.
         For Each nm As String In Element.GetDefinedTypeNames()
-            If Element.GetMetaData(nm, "Save", CType(False, ScriptValue)).AsBoolean() Then
+            If Element.GetMetaData(nm, "Save", False).AsBoolean() Then
                 filepaths.Add(Johan_Sebastian_Bach.MakeFilePath(dirPath, nm))
                 Select Case nm
                 Case "SystemInfo"
