@@ -630,7 +630,7 @@ Partial Public MustInherit Class AppActionEngine
    Private Function cmdCreateInfoWindow([params] As ScriptValue()) As ScriptValue
 
    Dim widths() As Integer = CollectionUtil.ToInt32Array([params](4).AsCollection())
-   ' Builds a grid of params(5) rows by params(6) columns, each cell an empty string.
+   ' Builds a grid of params(5) columns by params(6) rows, each cell an empty string.
    ' UpdateInfoWindow fills the cells later.
    Dim texts(0 To [params](5).AsInt32 - 1)() As String
 
