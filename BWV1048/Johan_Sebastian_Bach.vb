@@ -220,34 +220,34 @@ Partial Public NotInheritable Class Johan_Sebastian_Bach
     End Function
     Public Function GetUnmappedJoyState(ByVal button As Integer) As Boolean
         If myJoystick IsNot Nothing Then
-            Dim myJoyState As JoyInfo = myJoystick.GetPos()
+            Dim joyState As JoyInfo = myJoystick.GetPos()
             ' ジョイスティックのボタン
             If 0 < button AndAlso button < 33 Then
                 ' Buttons are numbered from 1: button 1 tests bit 0 and button 32 tests bit 31,
                 ' because the subtraction binds tighter than the shift. Button 0, the default of
                 ' an unmapped slot, matches no case below and returns False.
-                Return CBool(myJoyState.Buttons And 1 << button - 1)
+                Return CBool(joyState.Buttons And 1 << button - 1)
             End If
             ' ジョイスティックのPOV
             Select Case button
                 Case 33
                     ' POV codes 33 to 40 each need an exact match on values 4500 apart, so a
                     ' centred hat or any value between these steps returns False for all of them.
-                    Return myJoyCaps.HasPOV AndAlso myJoyState.POV = 0
+                    Return myJoyCaps.HasPOV AndAlso joyState.POV = 0
                 Case 34
-                    Return myJoyCaps.HasPOV AndAlso myJoyState.POV = 4500
+                    Return myJoyCaps.HasPOV AndAlso joyState.POV = 4500
                 Case 35
-                    Return myJoyCaps.HasPOV AndAlso myJoyState.POV = 9000
+                    Return myJoyCaps.HasPOV AndAlso joyState.POV = 9000
                 Case 36
-                    Return myJoyCaps.HasPOV AndAlso myJoyState.POV = 13500
+                    Return myJoyCaps.HasPOV AndAlso joyState.POV = 13500
                 Case 37
-                    Return myJoyCaps.HasPOV AndAlso myJoyState.POV = 18000
+                    Return myJoyCaps.HasPOV AndAlso joyState.POV = 18000
                 Case 38
-                    Return myJoyCaps.HasPOV AndAlso myJoyState.POV = 22500
+                    Return myJoyCaps.HasPOV AndAlso joyState.POV = 22500
                 Case 39
-                    Return myJoyCaps.HasPOV AndAlso myJoyState.POV = 27000
+                    Return myJoyCaps.HasPOV AndAlso joyState.POV = 27000
                 Case 40
-                    Return myJoyCaps.HasPOV AndAlso myJoyState.POV = 31500
+                    Return myJoyCaps.HasPOV AndAlso joyState.POV = 31500
             End Select
             ' ジョイスティックの座標
             Select Case button
@@ -255,29 +255,29 @@ Partial Public NotInheritable Class Johan_Sebastian_Bach
                     ' Axis codes use the outer two fifths of the range and leave the middle fifth
                     ' as a dead zone. For a range of 0 to 65535 the span is 65536, so "low" means
                     ' 26214 or less and "high" means 39321 or more.
-                    Return myJoyState.Xpos <= (myJoyCaps.Xmax - myJoyCaps.Xmin + 1) * 2 \ 5 + myJoyCaps.Xmin
+                    Return joyState.Xpos <= (myJoyCaps.Xmax - myJoyCaps.Xmin + 1) * 2 \ 5 + myJoyCaps.Xmin
                 Case 42
-                    Return myJoyState.Xpos >= (myJoyCaps.Xmax - myJoyCaps.Xmin + 1) * 3 \ 5 + myJoyCaps.Xmin
+                    Return joyState.Xpos >= (myJoyCaps.Xmax - myJoyCaps.Xmin + 1) * 3 \ 5 + myJoyCaps.Xmin
                 Case 43
-                    Return myJoyState.Ypos <= (myJoyCaps.Ymax - myJoyCaps.Ymin + 1) * 2 \ 5 + myJoyCaps.Ymin
+                    Return joyState.Ypos <= (myJoyCaps.Ymax - myJoyCaps.Ymin + 1) * 2 \ 5 + myJoyCaps.Ymin
                 Case 44
-                    Return myJoyState.Ypos >= (myJoyCaps.Ymax - myJoyCaps.Ymin + 1) * 3 \ 5 + myJoyCaps.Ymin
+                    Return joyState.Ypos >= (myJoyCaps.Ymax - myJoyCaps.Ymin + 1) * 3 \ 5 + myJoyCaps.Ymin
                 Case 45
-                    Return myJoyCaps.HasZ AndAlso myJoyState.Zpos <= (myJoyCaps.Zmax - myJoyCaps.Zmin + 1) * 2 \ 5 + myJoyCaps.Zmin
+                    Return myJoyCaps.HasZ AndAlso joyState.Zpos <= (myJoyCaps.Zmax - myJoyCaps.Zmin + 1) * 2 \ 5 + myJoyCaps.Zmin
                 Case 46
-                    Return myJoyCaps.HasZ AndAlso myJoyState.Zpos >= (myJoyCaps.Zmax - myJoyCaps.Zmin + 1) * 3 \ 5 + myJoyCaps.Zmin
+                    Return myJoyCaps.HasZ AndAlso joyState.Zpos >= (myJoyCaps.Zmax - myJoyCaps.Zmin + 1) * 3 \ 5 + myJoyCaps.Zmin
                 Case 47
-                    Return myJoyCaps.HasR AndAlso myJoyState.Rpos <= (myJoyCaps.Rmax - myJoyCaps.Rmin + 1) * 2 \ 5 + myJoyCaps.Rmin
+                    Return myJoyCaps.HasR AndAlso joyState.Rpos <= (myJoyCaps.Rmax - myJoyCaps.Rmin + 1) * 2 \ 5 + myJoyCaps.Rmin
                 Case 48
-                    Return myJoyCaps.HasR AndAlso myJoyState.Rpos >= (myJoyCaps.Rmax - myJoyCaps.Rmin + 1) * 3 \ 5 + myJoyCaps.Rmin
+                    Return myJoyCaps.HasR AndAlso joyState.Rpos >= (myJoyCaps.Rmax - myJoyCaps.Rmin + 1) * 3 \ 5 + myJoyCaps.Rmin
                 Case 49
-                    Return myJoyCaps.HasU AndAlso myJoyState.Upos <= (myJoyCaps.Umax - myJoyCaps.Umin + 1) * 2 \ 5 + myJoyCaps.Umin
+                    Return myJoyCaps.HasU AndAlso joyState.Upos <= (myJoyCaps.Umax - myJoyCaps.Umin + 1) * 2 \ 5 + myJoyCaps.Umin
                 Case 50
-                    Return myJoyCaps.HasU AndAlso myJoyState.Upos >= (myJoyCaps.Umax - myJoyCaps.Umin + 1) * 3 \ 5 + myJoyCaps.Umin
+                    Return myJoyCaps.HasU AndAlso joyState.Upos >= (myJoyCaps.Umax - myJoyCaps.Umin + 1) * 3 \ 5 + myJoyCaps.Umin
                 Case 51
-                    Return myJoyCaps.HasV AndAlso myJoyState.Vpos <= (myJoyCaps.Vmax - myJoyCaps.Vmin + 1) * 2 \ 5 + myJoyCaps.Vmin
+                    Return myJoyCaps.HasV AndAlso joyState.Vpos <= (myJoyCaps.Vmax - myJoyCaps.Vmin + 1) * 2 \ 5 + myJoyCaps.Vmin
                 Case 52
-                    Return myJoyCaps.HasV AndAlso myJoyState.Vpos >= (myJoyCaps.Vmax - myJoyCaps.Vmin + 1) * 3 \ 5 + myJoyCaps.Vmin
+                    Return myJoyCaps.HasV AndAlso joyState.Vpos >= (myJoyCaps.Vmax - myJoyCaps.Vmin + 1) * 3 \ 5 + myJoyCaps.Vmin
             End Select
         End If
         Return False
